@@ -26,6 +26,9 @@ Public Class frmDataupdate
 
 #Region "Thu tuc"
     Private Sub frmDataupdate_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' A server that can't be reached must not stop the window from opening: entering the
+        ' database box reports it.
+        On Error Resume Next
         GetSystemInfo()
         cboDatabase.Text = sDatabase
         objServer = New SQLServerClass
