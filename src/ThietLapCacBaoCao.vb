@@ -26,7 +26,7 @@ Module ThietlapCacBaoCao
     Private Sub sp_rptTongHopCongNoPhaiThu(ByVal objDatabase As Database)
         Try
             sTempFile = sTempPath & "sp_rptTongHopCongNoPhaiThu.sql"
-            sOutPutFile = sTempPath & "sp_rptTongHopCongNoThu_report.txt"
+            sOutPutFile = sTempPath & "sp_rptTongHopCongNoPhaiThu_report.txt"
             If System.IO.File.Exists(sTempFile) = True Then System.IO.File.Delete(sTempFile)
             Dim f As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
             f.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
@@ -67,7 +67,7 @@ Module ThietlapCacBaoCao
     Private Sub sp_rptTongHopCongNoPhaiThu_TheoTaiKhoan(ByVal objDatabase As Database)
         Try
             sTempFile = sTempPath & "sp_rptTongHopCongNoPhaiThu_TheoTaiKhoan.sql"
-            sOutPutFile = sTempPath & "sp_rptTongHopCongNoThu_report.txt"
+            sOutPutFile = sTempPath & "sp_rptTongHopCongNoPhaiThu_TheoTaiKhoan_report.txt"
             If System.IO.File.Exists(sTempFile) = True Then System.IO.File.Delete(sTempFile)
             Dim f As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
             f.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")

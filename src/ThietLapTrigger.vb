@@ -4,6 +4,7 @@ Module ThietLapTrigger
     ''' after it.
     ''' </summary>
     Public Sub ThietLap_Trigger(ByVal objDatabase As SQLDMO.Database)
+        Call trg_ThemMaVatTu(objDatabase)
         Call trg_SuaMaVatTu(objDatabase)
         Call trg_CapNhatChungTu(objDatabase)
         Call trg_XoaChungTu(objDatabase)
