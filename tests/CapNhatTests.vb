@@ -11,11 +11,15 @@ Public Class CapNhatTests
                 Assert.Equal({"Hoàn tất!"}, TraLoiThongBao(Sub() frm.btnUpdate.PerformClick()))
                 Dim sNoiDung As String = File.ReadAllText(Path.Combine(sThuMuc, sServerThu, sDatabase & ".sql"))
                 Assert.Contains("Create Table PS_NhacViec", sNoiDung)
+                Assert.Contains("CREATE TRIGGER trg_ThemMaVatTu ON DM_VatTu", sNoiDung)
                 Assert.Contains("CREATE PROCEDURE sp_rptKheUocChoVay" & Environment.NewLine, sNoiDung)
                 Assert.EndsWith("sp_TonghopToanBo" & Environment.NewLine & "GO" & Environment.NewLine, sNoiDung)
             Next
         End Using
-        Assert.True(File.Exists(Path.Combine(sThuMuc, "C:", "temp", "sp_rptKheUocChoVay_report.txt")))
+        ' Each script has its own report.
+        For Each sKichBan As String In Directory.GetFiles(Path.Combine(sThuMuc, "C:", "temp"), "*.sql")
+            Assert.True(File.Exists(sKichBan.Replace(".sql", "_report.txt")), sKichBan)
+        Next
     End Sub
 
     <Fact>
