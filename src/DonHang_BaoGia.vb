@@ -40,7 +40,7 @@ Module DonHang_BaoGia
         "[DiaChi] [nvarchar] (255) NULL , " & _
         "[MasoThue] [nvarchar] (50) NULL , " & _
         "[NoiDung] [nvarchar] (200) NULL , " & _
-        "[ViTri] [numeric(24,0)] NULL , " & _
+        "[ViTri] [numeric] (24,0) NULL , " & _
         "[LoaiTien] [varchar] (50) NULL , " & _
         "[TyGia] Numeric(24,8) NULL , " & _
         "[UserID] [nvarchar] (20) NULL , " & _
@@ -58,7 +58,7 @@ Module DonHang_BaoGia
         objDatabase.ExecuteImmediate("GO")
 
         objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_BaoGiaChiTiet] ( " & _
-        "[STT] [numeric(24,0)] IDENTITY (1, 1) NOT NULL constraint PK_PS_BaoGiaChiTiet Primary Key, " & _
+        "[STT] [numeric] (24,0) IDENTITY (1, 1) NOT NULL constraint PK_PS_BaoGiaChiTiet Primary Key, " & _
         "[SoHieu] [varchar] (20)  NOT NULL , " & _
         "[VatTuID] [varchar] (50)  NOT NULL , " & _
         "[DienGiai] [nvarchar] (255)  NULL , " & _
@@ -122,7 +122,7 @@ Module DonHang_BaoGia
         "[DiaChi] [nvarchar] (255) NULL , " & _
         "[MasoThue] [nvarchar] (50) NULL , " & _
         "[NoiDung] [nvarchar] (200) NULL , " & _
-        "[ViTri] [numeric(24,0)] NULL , " & _
+        "[ViTri] [numeric] (24,0) NULL , " & _
         "[LoaiTien] [varchar] (50) NULL , " & _
         "[TyGia] Numeric(24,8) NULL , " & _
         "[UserID] [nvarchar] (20) NULL,ThoiGianNhap smalldatetime,UserChinhSuaID nvarchar(20),ThoiGianChinhSua smalldatetime,TinhTrang integer) ON [PRIMARY]")
@@ -133,7 +133,7 @@ Module DonHang_BaoGia
         objDatabase.ExecuteImmediate("GO")
 
         objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_PhieuYeuCauChiTiet] ( " & _
-        "[STT] [numeric(24,0)] IDENTITY (1, 1) NOT NULL constraint PK_PS_PhieuYeuCauChiTiet Primary Key, " & _
+        "[STT] [numeric] (24,0) IDENTITY (1, 1) NOT NULL constraint PK_PS_PhieuYeuCauChiTiet Primary Key, " & _
         "[SoHieu] [varchar] (20)  NOT NULL , " & _
         "[VatTuID] [varchar] (50)  NOT NULL , " & _
          "TenVatTu nvarchar(200)," & _

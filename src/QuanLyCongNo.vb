@@ -28,18 +28,18 @@ Module QuanLyCongNo
         On Error Resume Next
         ' An invoice is keyed by month plus voucher number. The same SoPhieu may recur in another
         ' month.
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_CongNoHoaDon_PhaiTra] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL , [DoiTuongCongNoID] [varchar] (20) NULL ,[TenDoiTuongCongNo] [nvarchar] (255) NULL ,[DiaChi] [nvarchar] (255) NULL ,[Phatsinh] [numeric(24,0)] NULL ,[ThanhToanNgay] [numeric(24,0)] NULL ,[PhatSinhNT] Numeric(24,8) NULL ,[ThanhtoanNgayNT] Numeric(24,8) NULL ,[LoaiTien] [varchar] (20) NULL ,[ThoiHanThanhToan] [int] NULL   constraint PK_PS_CongNoHoaDon_PhaiTra Primary key ([Thang],[SoPhieu])) ON [PRIMARY]", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_CongNoHoaDon_PhaiTra] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL , [DoiTuongCongNoID] [varchar] (20) NULL ,[TenDoiTuongCongNo] [nvarchar] (255) NULL ,[DiaChi] [nvarchar] (255) NULL ,[Phatsinh] [numeric] (24,0) NULL ,[ThanhToanNgay] [numeric] (24,0) NULL ,[PhatSinhNT] Numeric(24,8) NULL ,[ThanhtoanNgayNT] Numeric(24,8) NULL ,[LoaiTien] [varchar] (20) NULL ,[ThoiHanThanhToan] [int] NULL   constraint PK_PS_CongNoHoaDon_PhaiTra Primary key ([Thang],[SoPhieu])) ON [PRIMARY]", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_DEFAULT)
 
         ' A payment row links an invoice (ThangHD, SoPhieuHD) to a payment voucher (ThangTT,
         ' SoPhieuTT). The same pair can appear only once.
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_ThanhToanHoaDon_PhaiTra] ([SoPhieuHD] [varchar] (20)  NOT NULL ,[ThangHD] [int] NOT NULL ,[SoPhieuTT] [varchar] (20) NOT NULL ,[ThangTT] [int] NOT NULL ,[NgayTT] [datetime] NULL ,[SoTienTT] [numeric(24,0)] NULL ,[SoTienTTNT] Numeric(24,8) NULL constraint PK_PS_ThanhToanHoaDon_PhaiTra Primary key ([ThangHD],[SoPhieuHD],[ThangTT],[SoPhieuTT])) ON [PRIMARY]", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_ThanhToanHoaDon_PhaiTra] ([SoPhieuHD] [varchar] (20)  NOT NULL ,[ThangHD] [int] NOT NULL ,[SoPhieuTT] [varchar] (20) NOT NULL ,[ThangTT] [int] NOT NULL ,[NgayTT] [datetime] NULL ,[SoTienTT] [numeric] (24,0) NULL ,[SoTienTTNT] Numeric(24,8) NULL constraint PK_PS_ThanhToanHoaDon_PhaiTra Primary key ([ThangHD],[SoPhieuHD],[ThangTT],[SoPhieuTT])) ON [PRIMARY]", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_DEFAULT)
 
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[CN_Phaithu] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_CN_PhaiThu PRIMARY KEY ,Thang int not null,[DoiTuongCongNoID] varchar(50) not NULL,[CongNo] Numeric(24,8),[CongNoNT] Numeric(24,8),LoaiTien varchar(20))", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[CN_Phaithu] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_CN_PhaiThu PRIMARY KEY ,Thang int not null,[DoiTuongCongNoID] varchar(50) not NULL,[CongNo] Numeric(24,8),[CongNoNT] Numeric(24,8),LoaiTien varchar(20))", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
 
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[CN_Phaitra] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_CN_PhaiTra PRIMARY KEY ,Thang int not null,[DoiTuongCongNoID] varchar(50) not NULL,[CongNo] Numeric(24,8),[CongNoNT] Numeric(24,8),LoaiTien varchar(20))", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[CN_Phaitra] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_CN_PhaiTra PRIMARY KEY ,Thang int not null,[DoiTuongCongNoID] varchar(50) not NULL,[CongNo] Numeric(24,8),[CongNoNT] Numeric(24,8),LoaiTien varchar(20))", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
 
         ' NOT NULL with DEFAULT 1 fills existing payment rows with a rate of 1 when the column is

@@ -12,12 +12,12 @@ Module QuanLyGiaThanhCongTrinh
         objDatabase.ExecuteImmediate("GO")
         objDatabase.ExecuteImmediate(" ALTER TABLE [dbo].[Sys_BaoCao] ADD [BCCPVV]  bit null ")
         objDatabase.ExecuteImmediate("GO")
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_DM_KetChuyenChiPhiCongTrinh] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_GT_DM_KetChuyenChiPhiCongTrinh  PRIMARY KEY ,[TKChiPhi] varchar(20) not NULL ,[TKKetChuyen] varchar(20) not NULL,[NoiDungKetChuyen] nvarchar(200))")
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_DM_KetChuyenChiPhiCongTrinh] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_GT_DM_KetChuyenChiPhiCongTrinh  PRIMARY KEY ,[TKChiPhi] varchar(20) not NULL ,[TKKetChuyen] varchar(20) not NULL,[NoiDungKetChuyen] nvarchar(200))")
 
         objDatabase.ExecuteImmediate("GO")
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_GiaThanhVuViec] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_GT_GiaThanhVuViec PRIMARY KEY ,Thang int not null,[YeuToQuanLyID] varchar(20) not NULL, [SoDuDK] Numeric(24,8) null,[PhatSinh] Numeric(24,8) null,[SoDuCK] Numeric(24,8),[TongGiaThanh] Numeric(24,8))")
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_GiaThanhVuViec] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_GT_GiaThanhVuViec PRIMARY KEY ,Thang int not null,[YeuToQuanLyID] varchar(20) not NULL, [SoDuDK] Numeric(24,8) null,[PhatSinh] Numeric(24,8) null,[SoDuCK] Numeric(24,8),[TongGiaThanh] Numeric(24,8))")
         objDatabase.ExecuteImmediate("GO")
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_VuViec_PhanBo] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_GT_VuViec_PhanBo PRIMARY KEY ,[Thang] int not null,[YeuToQuanLyID] [varchar] (20) not null,[TKNoID] [varchar] (20) NOT NULL ,[TKCoID] [varchar] (20) NOT NULL ,NoiDungPhanBo nvarchar(200),[VatTuID] [varchar] (20),[DVT] [varchar] (20),[SoLuong] Numeric(24,8) ,DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinhNT Numeric(24,8),PhatSinh Numeric(24,8),KhoanMucChiPhiID varchar(20))")
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_VuViec_PhanBo] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_GT_VuViec_PhanBo PRIMARY KEY ,[Thang] int not null,[YeuToQuanLyID] [varchar] (20) not null,[TKNoID] [varchar] (20) NOT NULL ,[TKCoID] [varchar] (20) NOT NULL ,NoiDungPhanBo nvarchar(200),[VatTuID] [varchar] (20),[DVT] [varchar] (20),[SoLuong] Numeric(24,8) ,DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinhNT Numeric(24,8),PhatSinh Numeric(24,8),KhoanMucChiPhiID varchar(20))")
         objDatabase.ExecuteImmediate("GO")
         objDatabase.ExecuteImmediate("Alter Table GT_GiaThanhVuViec Add NguyenVatLieu Numeric(24,8),NhanCongTrucTiep Numeric(24,8),SanXuatChung Numeric(24,8),MayThiCong Numeric(24,8)")
         objDatabase.ExecuteImmediate("Alter Table GT_GiaThanhVuViec Add ChiPhiBanHang Numeric(24,8),ChiPhiQuanLyDoanhNghiep Numeric(24,8),DoanhSo Numeric(24,8),LoiNhuan Numeric(24,8)")
@@ -28,7 +28,7 @@ Module QuanLyGiaThanhCongTrinh
         objDatabase.ExecuteImmediate("Alter table GT_VuViec_PhanBo Add GhiChu nvarchar(200)")
         objDatabase.ExecuteImmediate("Alter Table DM_YeuToQuanLy Add GiaTri numeric(24,8)")
         objDatabase.ExecuteImmediate("CREATE TABLE [GT_VuViec_DinhMuc621] (" & _
-                                         "[ID] [numeric(24,0)] IDENTITY (1, 1) NOT NULL ," & _
+                                         "[ID] [numeric] (24,0) IDENTITY (1, 1) NOT NULL ," & _
                                          "[YeuToQuanLyID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NOT NULL ," & _
                                          "[VatTuID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NOT NULL ," & _
                                          "[TenVatTu] [nvarchar] (100) COLLATE SQL_Latin1_General_CP1_CI_AS NOT NULL ," & _
@@ -43,7 +43,7 @@ Module QuanLyGiaThanhCongTrinh
                                          ") ON [PRIMARY]")
 
         objDatabase.ExecuteImmediate("CREATE TABLE [GT_VuViec_DinhMuc622] ( " & _
-            "[ID] [numeric(24,0)] IDENTITY (1, 1) NOT NULL ," & _
+            "[ID] [numeric] (24,0) IDENTITY (1, 1) NOT NULL ," & _
             "[YeuToQuanLyID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NOT NULL ," & _
             "[PhatSinh] [numeric] NULL ," & _
             "[KhoanMucChiPhiID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NULL ," & _
@@ -52,7 +52,7 @@ Module QuanLyGiaThanhCongTrinh
                 ") ON [PRIMARY]")
 
         objDatabase.ExecuteImmediate("CREATE TABLE [GT_VuViec_DinhMuc627] (" & _
-        "[ID] [numeric(24,0)] IDENTITY (1, 1) NOT NULL ," & _
+        "[ID] [numeric] (24,0) IDENTITY (1, 1) NOT NULL ," & _
         "[YeuToQuanLyID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NOT NULL ," & _
         "[PhatSinh] [numeric] NULL ," & _
         "[KhoanMucChiPhiID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NULL ," & _

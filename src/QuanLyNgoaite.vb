@@ -10,7 +10,7 @@ Module QuanLyNgoaite
         objDatabase.ExecuteImmediate("ALTER TABLE DM_TaiKhoan Add TKNgoaiTe bit not null default 0 ", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("go", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         ''Table Ngoai te dung de luu thong tin hach toan khi phat hanh phieu nhap ban xuat 
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_NgoaiTeNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,[PhatSinhNT] Numeric(24,8) NULL ,[XuatBanNgayNT] Numeric(24,8) NULL ,[TKID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGiaHoaDon] Numeric(24,8) NULL,[ID] [numeric(24,0)] IDENTITY (1, 1) constraint PK_PS_NgoaiTeNhap Primary key ([Thang],[SoPhieu])) ON [PRIMARY]", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[PS_NgoaiTeNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,[PhatSinhNT] Numeric(24,8) NULL ,[XuatBanNgayNT] Numeric(24,8) NULL ,[TKID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGiaHoaDon] Numeric(24,8) NULL,[ID] [numeric] (24,0) IDENTITY (1, 1) constraint PK_PS_NgoaiTeNhap Primary key ([Thang],[SoPhieu])) ON [PRIMARY]", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
         ' Each row links a receipt (ThangNhap, SoPhieuNhap) to an issue (ThangXuat, SoPhieuXuat)
         ' by the amount issued.

@@ -9,10 +9,10 @@ Module QuanLyTaiKhoanNgoaiBang
         On Error Resume Next
         Dim sSQL As String
         ' The key is (Thang, SoPhieu), so the same SoPhieu can appear again in another month.
-        sSQL = "CREATE TABLE [dbo].[PS_TaiKhoanNgoaiBang] ([SoPhieu] [varchar] (20) not null,Thang integer not null,SoCT varchar(20),[NgayNhap] [smalldatetime],[NoiDung] [nvarchar] (200),[ViTri] [numeric(24,0)],[ViTri_SoCT] [numeric(24,0)],TinhTrang integer,[UserID] [nvarchar] (20),ThoiGianNhap smalldatetime,UserChinhSuaID nvarchar(20),ThoiGianChinhSua smalldatetime Constraint PK_PS_TaiKhoanNgoaiBang PRIMARY KEY ([Thang],[SoPhieu]) ON [PRIMARY])"
+        sSQL = "CREATE TABLE [dbo].[PS_TaiKhoanNgoaiBang] ([SoPhieu] [varchar] (20) not null,Thang integer not null,SoCT varchar(20),[NgayNhap] [smalldatetime],[NoiDung] [nvarchar] (200),[ViTri] [numeric] (24,0),[ViTri_SoCT] [numeric] (24,0),TinhTrang integer,[UserID] [nvarchar] (20),ThoiGianNhap smalldatetime,UserChinhSuaID nvarchar(20),ThoiGianChinhSua smalldatetime Constraint PK_PS_TaiKhoanNgoaiBang PRIMARY KEY ([Thang],[SoPhieu]) ON [PRIMARY])"
         objDatabase.ExecuteImmediate(sSQL, SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
-        sSQL = "CREATE TABLE [dbo].[PS_TaiKhoanNgoaiBangChiTiet] ([STT] [numeric(24,0)] IDENTITY (1, 1) NOT NULL constraint PK_PS_TaiKhoanNgoaiBangChiTiet Primary Key,[SoPhieu] [varchar] (20) not null,Thang integer not null,[TKID] [varchar] (20),TenTaiKhoan nvarchar(200),[GhiGiam] bit,[LoaiTien] [varchar] (20),[TyGia] numeric(24,8),[PhatSinhNT] Numeric(24,8),[PhatSinh] Numeric(24,8)) ON [PRIMARY]"
+        sSQL = "CREATE TABLE [dbo].[PS_TaiKhoanNgoaiBangChiTiet] ([STT] [numeric] (24,0) IDENTITY (1, 1) NOT NULL constraint PK_PS_TaiKhoanNgoaiBangChiTiet Primary Key,[SoPhieu] [varchar] (20) not null,Thang integer not null,[TKID] [varchar] (20),TenTaiKhoan nvarchar(200),[GhiGiam] bit,[LoaiTien] [varchar] (20),[TyGia] numeric(24,8),[PhatSinhNT] Numeric(24,8),[PhatSinh] Numeric(24,8)) ON [PRIMARY]"
         objDatabase.ExecuteImmediate(sSQL, SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
 
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)

@@ -10,7 +10,7 @@ Module QuanLyTienLuong
         ' already upgraded, the CREATE and ADD steps fail and change nothing.
         On Error Resume Next
         ' N1 to N31 give 31 value columns, enough for the longest month.
-        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[TL_ChamCong] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_TL_ChamCong PRIMARY KEY CLUSTERED," & _
+        objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[TL_ChamCong] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_TL_ChamCong PRIMARY KEY CLUSTERED," & _
 "[NhanVienID] varchar(20) not NULL ,Thang int not null, [SoNgayLam] int NULL," & _
 "N1 Numeric(24,8) null,N2 Numeric(24,8) null,N3 Numeric(24,8) null,N4 Numeric(24,8) null,N5 Numeric(24,8) null," & _
 "N6 Numeric(24,8) null,N7 Numeric(24,8) null,N8 Numeric(24,8) null,N9 Numeric(24,8) null,N10 Numeric(24,8) null," & _

@@ -45,17 +45,17 @@ Module QuanLyVatTu
         sSQL = " ALTER TABLE [dbo].[DM_Khohang] ADD [ThuTu] int not null default 1"
         objDatabase.ExecuteImmediate(sSQL)
 
-        sSQL = "CREATE TABLE [dbo].[TK_GiaVonTongHop] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_TK_GiaVonTongHop PRIMARY KEY ,Thang int not null,[VatTuID] varchar(50) not NULL,GiaVon Numeric(24,8))"
+        sSQL = "CREATE TABLE [dbo].[TK_GiaVonTongHop] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_TK_GiaVonTongHop PRIMARY KEY ,Thang int not null,[VatTuID] varchar(50) not NULL,GiaVon Numeric(24,8))"
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO")
         sSQL = " ALTER TABLE [dbo].[TK_GiaVonTongHop] ADD CONSTRAINT [FK_TK_GiaVonTongHop_DM_VatTu] FOREIGN KEY ([VatTuID]) REFERENCES [dbo].[DM_VatTu] ([ID]) ON DELETE CASCADE  ON UPDATE CASCADE "
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO")
 
-        sSQL = "CREATE TABLE [dbo].[TK_GiaVonTheoKho] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_TK_GiaVonTheoKho PRIMARY KEY ,Thang int not null,[VatTuID] varchar(50) not NULL,[KhoHangID] varchar(50) not null,GiaVon Numeric(24,8))"
+        sSQL = "CREATE TABLE [dbo].[TK_GiaVonTheoKho] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_TK_GiaVonTheoKho PRIMARY KEY ,Thang int not null,[VatTuID] varchar(50) not NULL,[KhoHangID] varchar(50) not null,GiaVon Numeric(24,8))"
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO")
-        sSQL = "CREATE TABLE [dbo].[TK_TonKho] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_TK_TonKho PRIMARY KEY ,Thang int not null,[VatTuID] varchar(50) not NULL,[KhoHangID] varchar(50) not NULL,[TonKho] Numeric(24,8))"
+        sSQL = "CREATE TABLE [dbo].[TK_TonKho] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_TK_TonKho PRIMARY KEY ,Thang int not null,[VatTuID] varchar(50) not NULL,[KhoHangID] varchar(50) not NULL,[TonKho] Numeric(24,8))"
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO")
         sSQL = " ALTER TABLE [dbo].[TK_TonKho] Add [TonTien] Numeric(24,8)"
@@ -81,7 +81,7 @@ Module QuanLyVatTu
         sSQL = " ALTER TABLE [dbo].[DM_Vattu_DVT] ADD CONSTRAINT [FK_DM_Vattu_DVT_DM_Vattu] FOREIGN KEY ([VatTuID]) REFERENCES [dbo].[DM_Vattu] ([ID]) ON DELETE CASCADE  ON UPDATE CASCADE "
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO")
-        sSQL = "CREATE TABLE [dbo].[PS_TTDD_VatTuNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,KhoHangID varchar(20),VatTuID varchar(20),SoLuongNhap Numeric(24,8),DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinh Numeric(24,8),[PhatSinhNT] Numeric(24,8) NULL ,[TKNoID] [varchar] (20) NULL ,[TKCoID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGia] Numeric(24,8) NULL,ViTri numeric(24,0),[ID] [numeric(24,0)] IDENTITY (1, 1)  constraint PK_PS_TTDD_VatTuNhap Primary key ) ON [PRIMARY]"
+        sSQL = "CREATE TABLE [dbo].[PS_TTDD_VatTuNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,KhoHangID varchar(20),VatTuID varchar(20),SoLuongNhap Numeric(24,8),DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinh Numeric(24,8),[PhatSinhNT] Numeric(24,8) NULL ,[TKNoID] [varchar] (20) NULL ,[TKCoID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGia] Numeric(24,8) NULL,ViTri numeric(24,0),[ID] [numeric] (24,0) IDENTITY (1, 1)  constraint PK_PS_TTDD_VatTuNhap Primary key ) ON [PRIMARY]"
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
         sSQL = "Alter Table PS_TTDD_VatTuNhap  Add DoiTuongCongNoID varchar(50), TenDoiTuongCongNo nvarchar(120)"
@@ -97,7 +97,7 @@ Module QuanLyVatTu
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
 
-        sSQL = "CREATE TABLE [dbo].[PS_TTDD_VatTuXuat] ([SoPhieuNhap] [varchar] (20)  NOT NULL ,[ThangNhap] [int] NOT NULL ,[SoPhieuXuat] [varchar] (20) NOT NULL ,[ThangXuat] [int] NOT NULL ,[NgayXuat] [datetime] NULL ,VatTuID varchar(20),SoLuongXuat Numeric(24,8),[ID] [numeric(24,0)] IDENTITY (1, 1)  constraint PK_PS_TTDD_VatTuXuat Primary key ) ON [PRIMARY]"
+        sSQL = "CREATE TABLE [dbo].[PS_TTDD_VatTuXuat] ([SoPhieuNhap] [varchar] (20)  NOT NULL ,[ThangNhap] [int] NOT NULL ,[SoPhieuXuat] [varchar] (20) NOT NULL ,[ThangXuat] [int] NOT NULL ,[NgayXuat] [datetime] NULL ,VatTuID varchar(20),SoLuongXuat Numeric(24,8),[ID] [numeric] (24,0) IDENTITY (1, 1)  constraint PK_PS_TTDD_VatTuXuat Primary key ) ON [PRIMARY]"
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
         sSQL = "CREATE TABLE [dbo].[DM_Lohang] ([ID] varchar(20) not null Constraint PK_DM_Lohang PRIMARY KEY ,TenLohang nvarchar(100),GhiChu nvarchar(100))"
@@ -115,17 +115,17 @@ Module QuanLyVatTu
         objDatabase.ExecuteImmediate(sSQL)
 
         objDatabase.ExecuteImmediate("GO")
-        sSQL = "CREATE TABLE [dbo].[PS_FIFO_VatTuNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,KhoHangID varchar(20),LoHangID varchar(20),VatTuID varchar(20),TenVatTu nvarchar(120),DVT nvarchar(10),SoLuongNhap Numeric(24,8),SoLuongXuatNgay Numeric(24,8),DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinh Numeric(24,8),[PhatSinhNT] Numeric(24,8) NULL ,[TKNoID] [varchar] (20) NULL ,[TKCoID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGia] Numeric(24,8) NULL,ViTri numeric(24,0),STT numeric(24,0),[ID] [numeric(24,0)] IDENTITY (1, 1)  constraint PK_PS_FIFO_VatTuNhap Primary key ) ON [PRIMARY]"
+        sSQL = "CREATE TABLE [dbo].[PS_FIFO_VatTuNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,KhoHangID varchar(20),LoHangID varchar(20),VatTuID varchar(20),TenVatTu nvarchar(120),DVT nvarchar(10),SoLuongNhap Numeric(24,8),SoLuongXuatNgay Numeric(24,8),DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinh Numeric(24,8),[PhatSinhNT] Numeric(24,8) NULL ,[TKNoID] [varchar] (20) NULL ,[TKCoID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGia] Numeric(24,8) NULL,ViTri numeric(24,0),STT numeric(24,0),[ID] [numeric] (24,0) IDENTITY (1, 1)  constraint PK_PS_FIFO_VatTuNhap Primary key ) ON [PRIMARY]"
 
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
-        sSQL = "CREATE TABLE [dbo].[PS_FIFO_VatTuXuat] ([SoPhieuNhap] [varchar] (20)  NOT NULL ,[ThangNhap] [int] NOT NULL ,SoCTNhap varchar(20),[SoPhieuXuat] [varchar] (20) NOT NULL ,[ThangXuat] [int] NOT NULL ,[NgayXuat] [datetime] NULL ,SoCTXuat varchar(20),LohangID varchar(20),VatTuID varchar(20),SoLuongXuat Numeric(24,8),GiaXuat Numeric(24,8),STT numeric(24,0),[ID] [numeric(24,0)] IDENTITY (1, 1)  constraint PK_PS_FIFO_VatTuXuat Primary key ) ON [PRIMARY]"
+        sSQL = "CREATE TABLE [dbo].[PS_FIFO_VatTuXuat] ([SoPhieuNhap] [varchar] (20)  NOT NULL ,[ThangNhap] [int] NOT NULL ,SoCTNhap varchar(20),[SoPhieuXuat] [varchar] (20) NOT NULL ,[ThangXuat] [int] NOT NULL ,[NgayXuat] [datetime] NULL ,SoCTXuat varchar(20),LohangID varchar(20),VatTuID varchar(20),SoLuongXuat Numeric(24,8),GiaXuat Numeric(24,8),STT numeric(24,0),[ID] [numeric] (24,0) IDENTITY (1, 1)  constraint PK_PS_FIFO_VatTuXuat Primary key ) ON [PRIMARY]"
 
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
 
 
-        sSQL = "CREATE TABLE [dbo].[TK_GiaVonFIFO] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_TK_GiaVonFIFO PRIMARY KEY ,Thang int not null,SoPhieu varchar(20) not null,SoCT varchar(20),LoHangID varchar(20),[VatTuID] varchar(50) not NULL,GiaVon Numeric(24,8),STT numeric(24,0))"
+        sSQL = "CREATE TABLE [dbo].[TK_GiaVonFIFO] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_TK_GiaVonFIFO PRIMARY KEY ,Thang int not null,SoPhieu varchar(20) not null,SoCT varchar(20),LoHangID varchar(20),[VatTuID] varchar(50) not NULL,GiaVon Numeric(24,8),STT numeric(24,0))"
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO")
         sSQL = "Alter table PS_ChiTiet Add STTLienKet numeric(24,0)"
@@ -173,16 +173,16 @@ Module QuanLyVatTu
         ' Rows from before the end date existed become one-day ranges: DenNgay equals Ngay.
         sSQL = "Update DM_BangGia_TheoNgay set DenNgay=Ngay where DenNgay is null"
         objDatabase.ExecuteImmediate(sSQL)
-        sSQL = "CREATE TABLE [dbo].[PS_LIFO_VatTuNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,KhoHangID varchar(20),LoHangID varchar(20),VatTuID varchar(20),TenVatTu nvarchar(120),DVT nvarchar(10),SoLuongNhap Numeric(24,8),SoLuongXuatNgay Numeric(24,8),DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinh Numeric(24,8),[PhatSinhNT] Numeric(24,8) NULL ,[TKNoID] [varchar] (20) NULL ,[TKCoID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGia] Numeric(24,8) NULL,ViTri numeric(24,0),STT numeric(24,0),[ID] [numeric(24,0)] IDENTITY (1, 1)  constraint PK_PS_LIFO_VatTuNhap Primary key ) ON [PRIMARY]"
+        sSQL = "CREATE TABLE [dbo].[PS_LIFO_VatTuNhap] ([Thang] [int] NOT NULL ,[SoPhieu] [varchar] (20) NOT NULL ,[NgayNhap] [smalldatetime] NOT NULL ,[SoCT] [nvarchar] (50) not NULL ,[NgayCT] [smalldatetime] NOT NULL ,KhoHangID varchar(20),LoHangID varchar(20),VatTuID varchar(20),TenVatTu nvarchar(120),DVT nvarchar(10),SoLuongNhap Numeric(24,8),SoLuongXuatNgay Numeric(24,8),DonGia Numeric(24,8),DonGiaNT Numeric(24,8),PhatSinh Numeric(24,8),[PhatSinhNT] Numeric(24,8) NULL ,[TKNoID] [varchar] (20) NULL ,[TKCoID] [varchar] (20) NULL ,[LoaiTien] [varchar] (20) NULL ,[TyGia] Numeric(24,8) NULL,ViTri numeric(24,0),STT numeric(24,0),[ID] [numeric] (24,0) IDENTITY (1, 1)  constraint PK_PS_LIFO_VatTuNhap Primary key ) ON [PRIMARY]"
 
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
-        sSQL = "CREATE TABLE [dbo].[PS_LIFO_VatTuXuat] ([SoPhieuNhap] [varchar] (20)  NOT NULL ,[ThangNhap] [int] NOT NULL ,SoCTNhap varchar(20),[SoPhieuXuat] [varchar] (20) NOT NULL ,[ThangXuat] [int] NOT NULL ,[NgayXuat] [datetime] NULL ,SoCTXuat varchar(20),LohangID varchar(20),VatTuID varchar(20),SoLuongXuat Numeric(24,8),GiaXuat Numeric(24,8),STT numeric(24,0),[ID] [numeric(24,0)] IDENTITY (1, 1)  constraint PK_PS_LIFO_VatTuXuat Primary key ) ON [PRIMARY]"
+        sSQL = "CREATE TABLE [dbo].[PS_LIFO_VatTuXuat] ([SoPhieuNhap] [varchar] (20)  NOT NULL ,[ThangNhap] [int] NOT NULL ,SoCTNhap varchar(20),[SoPhieuXuat] [varchar] (20) NOT NULL ,[ThangXuat] [int] NOT NULL ,[NgayXuat] [datetime] NULL ,SoCTXuat varchar(20),LohangID varchar(20),VatTuID varchar(20),SoLuongXuat Numeric(24,8),GiaXuat Numeric(24,8),STT numeric(24,0),[ID] [numeric] (24,0) IDENTITY (1, 1)  constraint PK_PS_LIFO_VatTuXuat Primary key ) ON [PRIMARY]"
 
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
 
-        sSQL = "CREATE TABLE [dbo].[TK_GiaVonLIFO] ([ID] [numeric(24,0)] IDENTITY (1, 1) Constraint PK_TK_GiaVonLIFO PRIMARY KEY ,Thang int not null,SoPhieu varchar(20) not null,SoCT varchar(20),LoHangID varchar(20),[VatTuID] varchar(50) not NULL,GiaVon Numeric(24,8),STT numeric(24,0))"
+        sSQL = "CREATE TABLE [dbo].[TK_GiaVonLIFO] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_TK_GiaVonLIFO PRIMARY KEY ,Thang int not null,SoPhieu varchar(20) not null,SoCT varchar(20),LoHangID varchar(20),[VatTuID] varchar(50) not NULL,GiaVon Numeric(24,8),STT numeric(24,0))"
         objDatabase.ExecuteImmediate(sSQL)
         objDatabase.ExecuteImmediate("GO")
 
