@@ -71,6 +71,8 @@ Module ChuyennamLamViec
             oWrite.WriteLine("set @PS_KhauHao_DuocChon='BK_PS_KhauHao_' + cast(@NamDuocChon as varchar(4))")
             oWrite.WriteLine("set @PS_CongNoHoaDon_DuocChon='BK_PS_CongNoHoaDon_' + cast(@NamDuocChon as varchar(4))")
             oWrite.WriteLine("set @PS_ThanhToanHoaDon_DuocChon='BK_PS_ThanhToanHoaDon_' + cast(@NamDuocChon as varchar(4))")
+            oWrite.WriteLine("set @PS_CongNoHoaDon_PhaiTra_DuocChon='BK_PS_CongNoHoaDon_PhaiTra_' + cast(@NamDuocChon as varchar(4))")
+            oWrite.WriteLine("set @PS_ThanhToanHoaDon_PhaiTra_DuocChon='BK_PS_ThanhToanHoaDon_PhaiTra_' + cast(@NamDuocChon as varchar(4))")
             oWrite.WriteLine("set @Sys_KhoaSo_DuocChon='BK_Sys_KhoaSo_' + cast(@NamDuocChon as varchar(4))")
             oWrite.WriteLine("set @GT_GiaThanhSanPham_DuocChon='BK_GT_GiaThanhSanPham_' + cast(@NamDuocChon as varchar(4))")
             oWrite.WriteLine("set @GT_GiaThanhVuViec_DuocChon='BK_GT_GiaThanhVuViec_' + cast(@NamDuocChon as varchar(4))")
@@ -118,6 +120,7 @@ Module ChuyennamLamViec
             ' the backup's, and rows whose SoHieu is in both tables keep their live values.
             oWrite.WriteLine("set @Sql='Insert into DM_TaiKhoan Select * from '+  @DM_TaiKhoan_DuocChon  + ' where Sohieu not in (Select SoHieu from DM_TaiKhoan)'")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='Delete from DM_TaiKhoan where Sohieu not in (Select SoHieu from ' + @DM_TaiKhoan_DuocChon + ')'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("if @@ERROR!=0 ")
@@ -128,6 +131,8 @@ Module ChuyennamLamViec
             oWrite.WriteLine("End")
             oWrite.WriteLine("if exists(Select * from sysobjects where name=@PS_ChiTiet_DuocChon)")
             oWrite.WriteLine("            begin")
+            ' PS_ChiTiet and PS_BangKeGTGT need no delete of their own: their keys to PS_ChungTu are
+            ' ON DELETE CASCADE, so deleting PS_ChungTu above has emptied them.
             ' The primary key is dropped before STT because SQL Server will not drop a column that
             ' a constraint still uses. STT is then removed from both the live table and the
             ' backup, so Insert ... Select * lines up the remaining columns one for one. The
@@ -140,6 +145,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into PS_Chitiet select * from '+  @PS_ChiTiet_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             ' Adding STT back as IDENTITY numbers the copied rows again from 1 and puts the column
             ' last. The backup gets the same column at the end, so both tables keep one shape and
             ' the next switch can repeat these steps.
@@ -165,10 +171,16 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into PS_BangKeGTGT select * from '+  @PS_BangKeGTGT_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table PS_BangKeGTGT add STT  numeric(24,0) IDENTITY Constraint PK_PS_BangKeHoaDon Primary key'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @PS_BangKeGTGT_DuocChon + ' add STT  numeric(24,0) IDENTITY'")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 ")
+            oWrite.WriteLine("begin")
+            oWrite.WriteLine("rollback tran")
+            oWrite.WriteLine("Return")
+            oWrite.WriteLine("End")
             oWrite.WriteLine("End")
             oWrite.WriteLine("if exists(Select * from sysobjects where name=@TL_BangLuong_DuocChon)")
             oWrite.WriteLine("begin")
@@ -186,8 +198,10 @@ Module ChuyennamLamViec
             oWrite.WriteLine("End")
             oWrite.WriteLine("if exists(Select * from sysobjects where name=@TL_ChamCong_DuocChon)")
             oWrite.WriteLine("            begin")
-            ' TL_ChamCong follows the same drop, insert and re-add steps, using its ID column and
-            ' PK_TL_ChamCong.
+            ' TL_ChamCong is emptied first, like PS_CongNoHoaDon below, then follows the same drop,
+            ' insert and re-add steps, using its ID column and PK_TL_ChamCong.
+            oWrite.WriteLine("set @Sql='Delete from TL_ChamCong'")
+            oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE TL_ChamCong drop constraint PK_TL_ChamCong'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE TL_ChamCong drop column ID'")
@@ -196,6 +210,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into TL_ChamCong select * from '+  @TL_ChamCong_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table TL_ChamCong add ID  numeric(24,0) IDENTITY Constraint PK_TL_ChamCong Primary key'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @TL_ChamCong_DuocChon + ' add ID  numeric(24,0) IDENTITY'")
@@ -243,6 +258,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into PS_CongNoHoaDon Select * from ' +  @PS_CongNoHoaDon_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table PS_CongNoHoaDon add ID  numeric(24,0) IDENTITY'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @PS_CongNoHoaDon_DuocChon + ' add ID  numeric(24,0) IDENTITY'")
@@ -275,6 +291,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into PS_CongNoHoaDon_PhaiTra Select * from ' +  @PS_CongNoHoaDon_PhaiTra_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table PS_CongNoHoaDon_PhaiTra add ID  numeric(24,0) IDENTITY'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @PS_CongNoHoaDon_PhaiTra_DuocChon + ' add ID  numeric(24,0) IDENTITY'")
@@ -301,6 +318,8 @@ Module ChuyennamLamViec
             oWrite.WriteLine("            begin")
             ' The costing and cost-of-goods tables below use the same steps, each with its own ID
             ' column and primary key name.
+            oWrite.WriteLine("set @Sql='Delete from GT_GiaThanhVuViec'")
+            oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE GT_GiaThanhVuViec drop constraint PK_GT_GiaThanhVuViec'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE GT_GiaThanhVuViec drop column ID'")
@@ -309,6 +328,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into GT_GiaThanhVuViec select * from '+  @GT_GiaThanhVuViec_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table GT_GiaThanhVuViec add ID  numeric(24,0) IDENTITY Constraint PK_GT_GiaThanhVuViec Primary key'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @GT_GiaThanhVuViec_DuocChon + ' add ID  numeric(24,0) IDENTITY'")
@@ -321,6 +341,8 @@ Module ChuyennamLamViec
             oWrite.WriteLine("End")
             oWrite.WriteLine("if exists(Select * from sysobjects where name=@GT_GiaThanhSanPham_DuocChon)")
             oWrite.WriteLine("            begin")
+            oWrite.WriteLine("set @Sql='Delete from GT_GiaThanhSanPham'")
+            oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE GT_GiaThanhSanPham drop constraint PK_GT_GiaThanhSanPham'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE GT_GiaThanhSanPham drop column ID'")
@@ -329,6 +351,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into GT_GiaThanhSanPham select * from '+  @GT_GiaThanhSanPham_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table GT_GiaThanhSanPham add ID  numeric(24,0) IDENTITY Constraint PK_GT_GiaThanhSanPham Primary key'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @GT_GiaThanhSanPham_DuocChon + ' add ID  numeric(24,0) IDENTITY'")
@@ -341,6 +364,8 @@ Module ChuyennamLamViec
             oWrite.WriteLine("End")
             oWrite.WriteLine("if exists(Select * from sysobjects where name=@TK_GiaVonTonghop_DuocChon)")
             oWrite.WriteLine("            begin")
+            oWrite.WriteLine("set @Sql='Delete from TK_GiaVonTonghop'")
+            oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE TK_GiaVonTonghop drop constraint PK_TK_GiaVonTonghop'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE TK_GiaVonTonghop drop column ID'")
@@ -349,6 +374,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into TK_GiaVonTonghop select * from '+  @TK_GiaVonTonghop_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table TK_GiaVonTonghop add ID  numeric(24,0) IDENTITY Constraint PK_TK_GiaVonTonghop Primary key'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @TK_GiaVonTonghop_DuocChon + ' add ID  numeric(24,0) IDENTITY'")
@@ -361,6 +387,8 @@ Module ChuyennamLamViec
             oWrite.WriteLine("End")
             oWrite.WriteLine("if exists(Select * from sysobjects where name=@TK_GiaVonTheokho_DuocChon)")
             oWrite.WriteLine("            begin")
+            oWrite.WriteLine("set @Sql='Delete from TK_GiaVonTheokho'")
+            oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE TK_GiaVonTheokho drop constraint PK_TK_GiaVonTheokho'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='ALTER TABLE TK_GiaVonTheokho drop column ID'")
@@ -369,6 +397,7 @@ Module ChuyennamLamViec
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='Insert into TK_GiaVonTheokho select * from '+  @TK_GiaVonTheokho_DuocChon")
             oWrite.WriteLine("exec(@Sql)")
+            oWrite.WriteLine("if @@ERROR!=0 begin rollback tran Return End")
             oWrite.WriteLine("set @Sql='alter table TK_GiaVonTheokho add ID  numeric(24,0) IDENTITY Constraint PK_TK_GiaVonTheokho Primary key'")
             oWrite.WriteLine("exec(@Sql)")
             oWrite.WriteLine("set @Sql='alter table ' + @TK_GiaVonTheokho_DuocChon + ' add ID  numeric(24,0) IDENTITY'")
