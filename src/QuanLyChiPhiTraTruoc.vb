@@ -48,7 +48,7 @@ Module QuanLyChiPhiTraTruoc
         strSQL = "Create table DM_LoaiChiPhiTraTruoc(LoaiChiPhiTraTruoc nvarchar(100) " _
         & "not null constraint PK_DM_LoaiChiPhiTraTruoc Primary Key,GhiChu nvarchar(200))"
         objDatabase.ExecuteImmediate(strSQL, SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
-        objDatabase.ExecuteImmediate("Alter table PS_PhanBoChiPhiTrTruoc  Add Constraint FK_PS_PhanBoChiPhiTrTruoc_PS_ChiPhiTrTruoc " _
+        objDatabase.ExecuteImmediate("Alter table PS_PhanBoChiPhiTraTruoc  Add Constraint FK_PS_PhanBoChiPhiTrTruoc_PS_ChiPhiTrTruoc " _
          & "Foreign key  (ChiPhiTraTruocID) REFERENCES PS_ChiPhiTraTruoc(ID) ON UPDATE CASCADE")
         objDatabase.ExecuteImmediate("Alter table PS_ChiTiet Add ChiPhiTraTruocID varchar(20)")
         objDatabase.ExecuteImmediate("go", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)

@@ -64,7 +64,7 @@ Module QuanLyChung
         objDatabase.ExecuteImmediate("go", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("ALTER TABLE PS_ChiTiet ADD CONSTRAINT FK_PS_ChiTiet_DM_MaThongKe FOREIGN KEY (MaThongKeID) REFERENCES DM_MaThongKe(ID) ON UPDATE CASCADE", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("go", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
-        objDatabase.ExecuteImmediate("ALTER TABLE PS_ChiTiet ADD CONSTRAINT FK_PS_ChiTiet_DM_KhoanMucChiPhi FOREIGN KEY (KhoanMucChiPhiID) REFERENCES DM_KhoanMucChiPhi(ID) ON UPDATE CASCADE", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("ALTER TABLE PS_ChiTiet ADD CONSTRAINT FK_PS_ChiTiet_DM_KhoanMucChiPhi FOREIGN KEY (KhoanMucChiPhi) REFERENCES DM_KhoanMucChiPhi(ID) ON UPDATE CASCADE", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("go", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("alter table Sys_form Add TheoPhongBan bit null,TheoMaThongKeID bit null,TheoKhoanMucChiPhi bit null", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("go", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
@@ -226,9 +226,9 @@ Module QuanLyChung
 
         objDatabase.ExecuteImmediate("Alter table Sys_ChungtuKetChuyen Add ChiKetChuyenKhiPhatSinhDoanhThu bit", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter Table PS_ChiTiet Add TKKhoNhapID varchar(20)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
-        ' This update has no null guard. On every run, transfer lines (KhoChuyenDen not null and
-        ' not empty) get TkKhoNhapID overwritten with TkCoID.
-        objDatabase.ExecuteImmediate("Update PS_Chitiet set TkKhoNhapID=TkCoID  where (KhoChuyenDen<>'' and KhoChuyenDen is not null) ", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        ' Transfer lines (KhoChuyenDen not null and not empty) with no TkKhoNhapID yet take TkCoID,
+        ' so values entered since an earlier run stay.
+        objDatabase.ExecuteImmediate("Update PS_Chitiet set TkKhoNhapID=TkCoID  where (KhoChuyenDen<>'' and KhoChuyenDen is not null) and TkKhoNhapID is null", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter Table PS_ChungTu Add ViTri_SoCT numeric(24,0)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         ' The null guard keeps values already set by the application, and copies ViTri only into
         ' rows that have none.
@@ -306,12 +306,14 @@ Module QuanLyChung
         objDatabase.ExecuteImmediate("Alter Table PS_ChiTiet Add TyGiaNhoHon_Chitiet bit", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoaDon Add TyGiaNhoHon bit", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoaDon_PhaiTra Add TyGiaNhoHon bit", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
-        ' The old TyGia values are dropped, not renamed. TyGiaHoaDon starts null for every
-        ' existing invoice.
-        objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoaDon Drop column TyGia", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
-        objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoaDon_PhaiTra Drop column TyGia", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        ' TyGia is replaced by TyGiaHoaDon. The stored rates are copied across before TyGia is
+        ' dropped; once it is gone, later runs fail on the copy and skip it.
         objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoadon Add TyGiaHoaDon numeric(24,8)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoadon_PhaiTra Add TyGiaHoaDon numeric(24,8)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("Update PS_CongNoHoaDon set TyGiaHoaDon=TyGia where TyGiaHoaDon is null", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("Update PS_CongNoHoaDon_PhaiTra set TyGiaHoaDon=TyGia where TyGiaHoaDon is null", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoaDon Drop column TyGia", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        objDatabase.ExecuteImmediate("Alter Table PS_CongNoHoaDon_PhaiTra Drop column TyGia", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter Table PS_ChiTiet Add LoaiVatTuID_ChiTiet varchar(20)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter Table DM_NoiDungChungTu Add TheoDoiLoaiVatTu bit", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         objDatabase.ExecuteImmediate("Alter table PS_ChiTiet Add TienThue_VATNT numeric(24,8)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
@@ -390,8 +392,9 @@ Module QuanLyChung
         ' Only lines with exactly this description are rewritten, so a second run finds nothing to
         ' change.
         objDatabase.ExecuteImmediate("Update PS_ChiTiet set DienGiai=N'Thuế nhập khẩu phải nộp nhà nước'  where ButToanThueNK=1 and DienGiai=N'Thuế nhập khẩu'", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
-        ' This runs after the earlier nvarchar(200) change, so CTGoc ends as varchar(300).
-        objDatabase.ExecuteImmediate("Alter table PS_ChungTu alter column CTGoc varchar(300)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
+        ' This runs after the earlier nvarchar(200) change, so CTGoc ends as nvarchar(300) and
+        ' keeps its accented text.
+        objDatabase.ExecuteImmediate("Alter table PS_ChungTu alter column CTGoc nvarchar(300)", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
         ' This update runs after the column has been added earlier in the same routine, so
         ' existing lines end with NoiBo = 0 rather than null.
         objDatabase.ExecuteImmediate("update PS_ChiTiet set NoiBo=0 where NoiBo is null", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_Default)
