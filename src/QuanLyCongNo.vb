@@ -120,11 +120,10 @@ Module QuanLyCongNo
             swT.WriteLine("CREATE TRIGGER trg_XoaCongNoHoaDon ON PS_CongNoHoaDon FOR DELETE ")
             swT.WriteLine("AS")
             swT.WriteLine("Begin")
-            ' The key is the voucher number followed by the month as text, for example SoPhieu
-            ' 'PN1' with Thang 11 gives 'PN111'. A payment row is removed when its invoice side or
-            ' its payment-voucher side matches a deleted row. Reading from deleted covers
-            ' multi-row deletes.
-            swT.WriteLine("Delete from PS_ThanhToanHoaDon where  SoPhieuHD + cast(ThangHD as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted)  or  SoPhieuTT + cast(ThangTT as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted) ")
+            ' A payment row is removed when its invoice side or its payment-voucher side matches a
+            ' deleted row on both SoPhieu and Thang. Reading from deleted covers multi-row
+            ' deletes.
+            swT.WriteLine("Delete A from PS_ThanhToanHoaDon A inner join deleted D on (A.SoPhieuHD=D.SoPhieu and A.ThangHD=D.Thang) or (A.SoPhieuTT=D.SoPhieu and A.ThangTT=D.Thang)")
             swT.WriteLine("End")
             swT.WriteLine("GO")
             ' The file must be flushed and closed before ThucthiSQLFile reads it.
@@ -151,9 +150,8 @@ Module QuanLyCongNo
             swT.WriteLine("CREATE TRIGGER trg_XoaCongNoHoaDon_PhaiTra ON PS_CongNoHoaDon_PhaiTra FOR DELETE ")
             swT.WriteLine("AS")
             swT.WriteLine("Begin")
-            ' Payables counterpart of the receivables trigger, with the same concatenated key and
-            ' the same match on either side.
-            swT.WriteLine("Delete from PS_ThanhToanHoaDon_Phaitra where  SoPhieuHD + cast(ThangHD as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted)  or  SoPhieuTT + cast(ThangTT as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted) ")
+            ' Payables counterpart of the receivables trigger, with the same match on either side.
+            swT.WriteLine("Delete A from PS_ThanhToanHoaDon_Phaitra A inner join deleted D on (A.SoPhieuHD=D.SoPhieu and A.ThangHD=D.Thang) or (A.SoPhieuTT=D.SoPhieu and A.ThangTT=D.Thang)")
             swT.WriteLine("End")
             swT.WriteLine("GO")
             swT.Flush()

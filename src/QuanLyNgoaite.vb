@@ -39,10 +39,9 @@ Module QuanLyNgoaite
             objFileUpdate.WriteLine("CREATE TRIGGER trg_XoaNgoaiTeNhap ON PS_NgoaiTeNhap FOR DELETE ")
             objFileUpdate.WriteLine("AS")
             objFileUpdate.WriteLine("Begin")
-            ' Removes link rows where the deleted voucher appears on either the receipt or the
-            ' issue side. Both sides use the same voucher-number-plus-month text, e.g. 'PN01' and
-            ' month 3 give 'PN013'.
-            objFileUpdate.WriteLine("Delete from PS_NgoaiTeXuat where  SophieuNhap + cast(ThangNhap as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted)  or  SophieuXuat + cast(ThangXuat as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted) ")
+            ' Removes link rows where the deleted voucher, matched on SoPhieu and Thang, appears on
+            ' either the receipt or the issue side.
+            objFileUpdate.WriteLine("Delete A from PS_NgoaiTeXuat A inner join deleted D on (A.SophieuNhap=D.SoPhieu and A.ThangNhap=D.Thang) or (A.SophieuXuat=D.SoPhieu and A.ThangXuat=D.Thang)")
             objFileUpdate.WriteLine("End")
             objFileUpdate.WriteLine("GO")
             objFileUpdate.Flush()

@@ -205,8 +205,9 @@ Module QuanLyTaiSan
             F.WriteLine("DROP TRIGGER trg_KhauhaoTS")
             F.WriteLine("GO")
             ' An UPDATE fills both deleted and inserted, so both the old and the new month are
-            ' checked against Sys_KhoaSo. Severity 16 with ROLLBACK undoes the whole statement, so
-            ' nothing in a closed month changes.
+            ' checked against Sys_KhoaSo, for every row of the statement: @Thang takes a closed month
+            ' among them, or null when there is none. Severity 16 with ROLLBACK undoes the whole
+            ' statement, so nothing in a closed month changes.
             F.WriteLine("CREATE TRIGGER trg_KhauhaoTS ON PS_KhauHao FOR DELETE, INSERT, UPDATE ")
             F.WriteLine("AS ")
             F.WriteLine("BEGIN")
@@ -215,7 +216,7 @@ Module QuanLyTaiSan
             F.WriteLine("--trường hợp xóa")
             F.WriteLine("if exists(Select * from deleted)")
             F.WriteLine("begin")
-            F.WriteLine("select @Thang=Thang from deleted")
+            F.WriteLine("select @Thang=max(Thang) from deleted where Thang in (Select Thang from Sys_KhoaSo where KhoaSo=1)")
             ' A row with KhoaSo=1 for that month means its books are closed.
             F.WriteLine("if exists(Select KhoaSo from Sys_KhoaSo where Thang=@Thang and KhoaSo=1)")
             F.WriteLine("  Begin")
@@ -228,7 +229,7 @@ Module QuanLyTaiSan
             F.WriteLine("--trường hợp thêm,thay đổi")
             F.WriteLine("if exists(Select * from inserted)")
             F.WriteLine("  begin")
-            F.WriteLine("select @Thang=Thang from inserted" & vbTab)
+            F.WriteLine("select @Thang=max(Thang) from inserted where Thang in (Select Thang from Sys_KhoaSo where KhoaSo=1)")
             F.WriteLine("if exists(Select KhoaSo from Sys_KhoaSo where Thang=@Thang and KhoaSo=1)")
             F.WriteLine("Begin")
             F.WriteLine("  Set @Message=N'Thang ' + cast(@Thang as varchar(2)) + N' da khoa so.Vui long mo khoa so de dieu chinh du lieu'")

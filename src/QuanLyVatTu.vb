@@ -276,11 +276,10 @@ Module QuanLyVatTu
             f.WriteLine("CREATE TRIGGER trg_XoaTTDD_VatTuNhap ON PS_TTDD_VatTuNhap FOR DELETE ")
             f.WriteLine("AS")
             f.WriteLine("Begin")
-            ' The key is SoPhieu followed by the month as text. For example, SoPhieu 'PN01' with
-            ' Thang 3 gives 'PN013'. An issue row is removed when either its receipt key or its
-            ' issue key matches a deleted row. "deleted" holds every row removed by the statement,
-            ' so a multi-row delete is covered in one firing.
-            f.WriteLine("Delete from PS_TTDD_VatTuXuat where  SophieuNhap + cast(ThangNhap as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted)  or  SophieuXuat + cast(ThangXuat as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted) ")
+            ' An issue row is removed when either its receipt key or its issue key matches a deleted
+            ' row on both SoPhieu and Thang. "deleted" holds every row removed by the statement, so
+            ' a multi-row delete is covered in one firing.
+            f.WriteLine("Delete A from PS_TTDD_VatTuXuat A inner join deleted D on (A.SophieuNhap=D.SoPhieu and A.ThangNhap=D.Thang) or (A.SophieuXuat=D.SoPhieu and A.ThangXuat=D.Thang)")
             f.WriteLine("End")
             f.WriteLine("GO")
             ' The writer is closed first so the whole script is on disk before it is run.
@@ -313,7 +312,7 @@ Module QuanLyVatTu
             f.WriteLine("AS")
             f.WriteLine("Begin")
             ' Same key rule as the TTDD trigger, applied to the FIFO issue rows.
-            f.WriteLine("Delete from PS_FIFO_VatTuXuat where  SophieuNhap + cast(ThangNhap as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted)  or  SophieuXuat + cast(ThangXuat as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted) ")
+            f.WriteLine("Delete A from PS_FIFO_VatTuXuat A inner join deleted D on (A.SophieuNhap=D.SoPhieu and A.ThangNhap=D.Thang) or (A.SophieuXuat=D.SoPhieu and A.ThangXuat=D.Thang)")
             f.WriteLine("End")
             f.WriteLine("GO")
             f.Flush()
@@ -347,7 +346,7 @@ Module QuanLyVatTu
             f.WriteLine("AS")
             f.WriteLine("Begin")
             ' Same key rule as the TTDD trigger, applied to the LIFO issue rows.
-            f.WriteLine("Delete from PS_LIFO_VatTuXuat where  SophieuNhap + cast(ThangNhap as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted)  or  SophieuXuat + cast(ThangXuat as varchar(2))  in (Select Sophieu + cast(Thang as varchar(2)) from deleted) ")
+            f.WriteLine("Delete A from PS_LIFO_VatTuXuat A inner join deleted D on (A.SophieuNhap=D.SoPhieu and A.ThangNhap=D.Thang) or (A.SophieuXuat=D.SoPhieu and A.ThangXuat=D.Thang)")
             f.WriteLine("End")
             f.WriteLine("GO")
             f.Flush()

@@ -67,16 +67,11 @@ Module ThietLapTrigger
             F.WriteLine("DROP TRIGGER trg_SuaMaVatTu")
             F.WriteLine("GO")
             ' Only items whose stock account starts with 155 are mirrored into GT_DM_ThanhPham.
-            ' Rows are matched on ID.
+            ' Rows are matched on ID, every updated item with its own row.
             F.WriteLine("CREATE TRIGGER trg_SuaMaVatTu ON DM_VatTu FOR UPDATE ")
             F.WriteLine("AS")
             F.WriteLine("Begin")
-            F.WriteLine("Declare @ID varchar(20)")
-            F.WriteLine("Declare @TenThanhPham nvarchar(100)")
-            F.WriteLine("Declare @DVT varchar(20)")
-            F.WriteLine("Declare @GhiChu nvarchar(200)")
-            F.WriteLine("Select @ID=ID,@TenThanhPham=TenVatTu,@DVT=DVT,@GhiChu=GhiChu from inserted where left(TKKho,3)='155'")
-            F.WriteLine("Update GT_DM_ThanhPham set TenThanhPham=@TenThanhPham,DVT=@DVT,GhiChu=@GhiChu  where ID=@ID")
+            F.WriteLine("Update A set TenThanhPham=B.TenVatTu,DVT=B.DVT,GhiChu=B.GhiChu from GT_DM_ThanhPham A inner join inserted B on A.ID=B.ID where left(B.TKKho,3)='155'")
             F.WriteLine("End")
             F.WriteLine("GO")
             F.Flush()
@@ -111,9 +106,11 @@ Module ThietLapTrigger
             F.WriteLine("--trường hợp xóa")
             ' On UPDATE, both deleted and inserted hold rows, so the old month and the new month
             ' are both checked. A voucher can be moved neither out of nor into a closed month.
+            ' Every row of the statement is looked at: @Thang takes a closed month among them, or
+            ' null when there is none.
             F.WriteLine("if exists(Select * from deleted)")
             F.WriteLine("begin")
-            F.WriteLine("select @Thang=Thang from deleted")
+            F.WriteLine("select @Thang=max(Thang) from deleted where Thang in (Select Thang from Sys_KhoaSo where KhoaSo=1)")
             F.WriteLine("if exists(Select KhoaSo from Sys_KhoaSo where Thang=@Thang and KhoaSo=1)")
             F.WriteLine("  Begin")
             ' Month 7 gives "Thang 7 ...". The month goes through varchar(2), so the text is
@@ -129,7 +126,7 @@ Module ThietLapTrigger
             F.WriteLine("--trường hợp thêm,thay đổi")
             F.WriteLine("if exists(Select * from inserted)")
             F.WriteLine("  begin")
-            F.WriteLine("select @Thang=Thang from inserted	")
+            F.WriteLine("select @Thang=max(Thang) from inserted where Thang in (Select Thang from Sys_KhoaSo where KhoaSo=1)")
             F.WriteLine("if exists(Select KhoaSo from Sys_KhoaSo where Thang=@Thang and KhoaSo=1)")
             F.WriteLine("Begin")
             F.WriteLine("  Set @Message=N'Thang ' + cast(@Thang as varchar(2)) + N' da khoa so.Vui long mo khoa so de dieu chinh du lieu'")
@@ -170,43 +167,36 @@ Module ThietLapTrigger
             F.WriteLine("--trường hợp xóa")
             F.WriteLine("if exists(Select * from deleted)")
             F.WriteLine("begin")
-            ' Voucher keys are compared as SoPhieu followed by the month as text. Voucher 'PT01'
-            ' in month 3 gives 'PT013'. The varchar(20) and varchar(2) casts give the same text
-            ' for months 1 to 12.
-            F.WriteLine("Delete from PS_ThanhToanHoaDon where SoPhieuHD + Cast(ThangHD as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted) or " & _
-                        " SoPhieuTT + Cast(ThangTT as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
-            F.WriteLine("Delete from PS_CongNoHoaDon where SoPhieu + Cast(Thang as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
-            F.WriteLine("Delete from PS_ThanhToanHoaDon_PhaiTra where SoPhieuHD + Cast(ThangHD as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted) or " & _
-                        " SoPhieuTT + Cast(ThangTT as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
-            F.WriteLine("Delete from PS_CongNoHoaDon_Phaitra where SoPhieu + Cast(Thang as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
+            ' Rows are matched to the deleted vouchers on both SoPhieu and Thang.
+            F.WriteLine("Delete A from PS_ThanhToanHoaDon A inner join deleted D on " & _
+                        " (A.SoPhieuHD=D.SoPhieu and A.ThangHD=D.Thang) or " & _
+                        " (A.SoPhieuTT=D.SoPhieu and A.ThangTT=D.Thang)")
+            F.WriteLine("Delete A from PS_CongNoHoaDon A inner join deleted D on " & _
+                        " A.SoPhieu=D.SoPhieu and A.Thang=D.Thang")
+            F.WriteLine("Delete A from PS_ThanhToanHoaDon_PhaiTra A inner join deleted D on " & _
+                        " (A.SoPhieuHD=D.SoPhieu and A.ThangHD=D.Thang) or " & _
+                        " (A.SoPhieuTT=D.SoPhieu and A.ThangTT=D.Thang)")
+            F.WriteLine("Delete A from PS_CongNoHoaDon_Phaitra A inner join deleted D on " & _
+                        " A.SoPhieu=D.SoPhieu and A.Thang=D.Thang")
             ' Currency and stock pairing rows are removed whether the deleted voucher is the
             ' receipt (Nhap) or the issue (Xuat). The receipt tables that follow are keyed on the
             ' voucher alone.
-            F.WriteLine("Delete from PS_NgoaiteXuat where SoPhieuNhap + Cast(ThangNhap as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted) or " & _
-                        " SoPhieuXuat + Cast(ThangXuat as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
-            F.WriteLine("Delete from PS_NgoaiteNhap where SoPhieu + Cast(Thang as varchar(2)) in " & _
-                        "(Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
-            F.WriteLine("Delete from PS_TTDD_VatTuXuat where SoPhieuNhap + Cast(ThangNhap as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted) or " & _
-                        " SoPhieuXuat + Cast(ThangXuat as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
-            F.WriteLine("Delete from PS_TTDD_VatTuNhap where SoPhieu + Cast(Thang as varchar(2)) in " & _
-                        "(Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
-            F.WriteLine("Delete from PS_FIFO_VatTuXuat where SoPhieuNhap + Cast(ThangNhap as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted) or " & _
-                        " SoPhieuXuat + Cast(ThangXuat as varchar(2)) in " & _
-                        " (Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
+            F.WriteLine("Delete A from PS_NgoaiteXuat A inner join deleted D on " & _
+                        " (A.SoPhieuNhap=D.SoPhieu and A.ThangNhap=D.Thang) or " & _
+                        " (A.SoPhieuXuat=D.SoPhieu and A.ThangXuat=D.Thang)")
+            F.WriteLine("Delete A from PS_NgoaiteNhap A inner join deleted D on " & _
+                        " A.SoPhieu=D.SoPhieu and A.Thang=D.Thang")
+            F.WriteLine("Delete A from PS_TTDD_VatTuXuat A inner join deleted D on " & _
+                        " (A.SoPhieuNhap=D.SoPhieu and A.ThangNhap=D.Thang) or " & _
+                        " (A.SoPhieuXuat=D.SoPhieu and A.ThangXuat=D.Thang)")
+            F.WriteLine("Delete A from PS_TTDD_VatTuNhap A inner join deleted D on " & _
+                        " A.SoPhieu=D.SoPhieu and A.Thang=D.Thang")
+            F.WriteLine("Delete A from PS_FIFO_VatTuXuat A inner join deleted D on " & _
+                        " (A.SoPhieuNhap=D.SoPhieu and A.ThangNhap=D.Thang) or " & _
+                        " (A.SoPhieuXuat=D.SoPhieu and A.ThangXuat=D.Thang)")
 
-            F.WriteLine("Delete from PS_FIFO_VatTuNhap where SoPhieu + Cast(Thang as varchar(2)) in " & _
-                        "(Select SoPhieu + Cast(Thang as varchar(20)) from deleted)")
+            F.WriteLine("Delete A from PS_FIFO_VatTuNhap A inner join deleted D on " & _
+                        " A.SoPhieu=D.SoPhieu and A.Thang=D.Thang")
             F.WriteLine("End")
             F.WriteLine("End")
             F.WriteLine("GO")
@@ -247,7 +237,7 @@ Module ThietLapTrigger
             F.WriteLine("--trường hợp xóa")
             F.WriteLine("if exists(Select * from deleted)")
             F.WriteLine("begin")
-            F.WriteLine("select @Thang=Thang from deleted")
+            F.WriteLine("select @Thang=max(Thang) from deleted where Thang in (Select Thang from Sys_KhoaSo where KhoaSo=1)")
             F.WriteLine("if exists(Select KhoaSo from Sys_KhoaSo where Thang=@Thang and KhoaSo=1)")
             F.WriteLine("  Begin")
             F.WriteLine("  Set @Message=N'Thang ' + cast(@Thang as varchar(2)) + N' da khoa so.Vui long mo khoa so de dieu chinh du lieu'")
@@ -258,7 +248,7 @@ Module ThietLapTrigger
             F.WriteLine("--trường hợp thêm,thay đổi")
             F.WriteLine("if exists(Select * from inserted)")
             F.WriteLine("  begin")
-            F.WriteLine("select @Thang=Thang from inserted	")
+            F.WriteLine("select @Thang=max(Thang) from inserted where Thang in (Select Thang from Sys_KhoaSo where KhoaSo=1)")
             F.WriteLine("if exists(Select KhoaSo from Sys_KhoaSo where Thang=@Thang and KhoaSo=1)")
             F.WriteLine("Begin")
             F.WriteLine("  Set @Message=N'Thang ' + cast(@Thang as varchar(2)) + N' da khoa so.Vui long mo khoa so de dieu chinh du lieu'")
@@ -342,9 +332,8 @@ Module ThietLapTrigger
             F.WriteLine("if exists(Select * from deleted) and exists(Select name from sysobjects where name='BC_TongHop')")
             F.WriteLine("Delete from BC_TongHop where  SapXep in (Select SapXep from deleted)")
             F.WriteLine("if exists(Select * from inserted)")
-            ' Keys here put the month first. Month 3, voucher 'PT01' gives '3PT01', which matches
-            ' every detail line of the changed voucher.
-            F.WriteLine("update ps_chiTiet set dalapbaocao=0 where  cast(Thang as varchar(2)) + SoPhieu in (select Cast(Thang as varchar(2))+SoPhieu from inserted)")
+            ' Every detail line of a changed voucher, matched on Thang and SoPhieu, is flagged.
+            F.WriteLine("update A set dalapbaocao=0 from ps_chiTiet A inner join inserted B on A.Thang=B.Thang and A.SoPhieu=B.SoPhieu")
             F.WriteLine("End")
             F.WriteLine("End")
             F.WriteLine("GO")
@@ -380,10 +369,17 @@ Module ThietLapTrigger
             F.WriteLine("Declare @MaSoThue varchar(200)")
 
             ' The old ID is read from deleted because the update may change ID itself. Detail
-            ' lines are found by the old code and rewritten with the new code and details.
+            ' lines are found by the old code and rewritten with the new code and details. An old
+            ' and a new row can only be paired when one debtor is updated; a statement that
+            ' updates several rewrites each debtor's details in the lines under its code.
+            F.WriteLine("if (Select count(*) from inserted)=1")
+            F.WriteLine("begin")
             F.WriteLine("Select @IDCu=ID from deleted ")
             F.WriteLine("Select @ID=ID,@TenDoiTuongCongNo=TenDoiTuongCongNo,@DiaChi=DiaChi,@MaSoThue=MaSoThue from inserted ")
             F.WriteLine("Update PS_ChiTiet set DoiTuongCongnoID_ChiTiet=@ID,TenDoiTuongCongNo_ChiTiet=@TenDoiTuongCongNo,DiaChi_ChiTiet=@DiaChi,MaSoThue_ChiTiet=@MaSoThue where DoiTuongcongNoID_Chitiet=@IDCu")
+            F.WriteLine("end")
+            F.WriteLine("else")
+            F.WriteLine("Update A set TenDoiTuongCongNo_ChiTiet=B.TenDoiTuongCongNo,DiaChi_ChiTiet=B.DiaChi,MaSoThue_ChiTiet=B.MaSoThue from PS_ChiTiet A inner join inserted B on A.DoiTuongcongNoID_Chitiet=B.ID")
             F.WriteLine("End")
             F.WriteLine("GO")
             F.Flush()
