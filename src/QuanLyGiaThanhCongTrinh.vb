@@ -8,12 +8,12 @@ Module QuanLyGiaThanhCongTrinh
 
     Public Sub CauTrucBangGiaThanh(ByVal objDatabase As SQLDMO.Database)
         On Error Resume Next
-        objDatabase.ExecuteImmediate(" ALTER TABLE [dbo].[GT_DM_KetChuyenChiPhiCongTrinh] ADD [TieuThucKetChuyen] nvarchar(100) null ")
-        objDatabase.ExecuteImmediate("GO")
         objDatabase.ExecuteImmediate(" ALTER TABLE [dbo].[Sys_BaoCao] ADD [BCCPVV]  bit null ")
         objDatabase.ExecuteImmediate("GO")
         objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_DM_KetChuyenChiPhiCongTrinh] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_GT_DM_KetChuyenChiPhiCongTrinh  PRIMARY KEY ,[TKChiPhi] varchar(20) not NULL ,[TKKetChuyen] varchar(20) not NULL,[NoiDungKetChuyen] nvarchar(200))")
 
+        objDatabase.ExecuteImmediate("GO")
+        objDatabase.ExecuteImmediate(" ALTER TABLE [dbo].[GT_DM_KetChuyenChiPhiCongTrinh] ADD [TieuThucKetChuyen] nvarchar(100) null ")
         objDatabase.ExecuteImmediate("GO")
         objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_GiaThanhVuViec] ([ID] [numeric] (24,0) IDENTITY (1, 1) Constraint PK_GT_GiaThanhVuViec PRIMARY KEY ,Thang int not null,[YeuToQuanLyID] varchar(20) not NULL, [SoDuDK] Numeric(24,8) null,[PhatSinh] Numeric(24,8) null,[SoDuCK] Numeric(24,8),[TongGiaThanh] Numeric(24,8))")
         objDatabase.ExecuteImmediate("GO")
@@ -35,8 +35,8 @@ Module QuanLyGiaThanhCongTrinh
                                          "[DVT] [nvarchar] (50) COLLATE SQL_Latin1_General_CP1_CI_AS NULL ," & _
                                          "[SoLuong] [numeric](24,3) NOT NULL ," & _
                                          "[DonGia] [numeric] (24,3) NULL ," & _
-                                         "[PhatSinh] [numeric] NULL ," & _
-                                         "[TyLeHaoHut] [numeric] NULL ," & _
+                                         "[PhatSinh] [numeric] (24,8) NULL ," & _
+                                         "[TyLeHaoHut] [numeric] (24,8) NULL ," & _
                                          "[KhoanMucChiPhiID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NULL ," & _
                                          "[Thang] [int] NOT NULL CONSTRAINT [DF__GT_VuViec__Thang__4FEED5C7] DEFAULT (0)," & _
                                          "CONSTRAINT [PK_GT_VuViec_DinhMuc621] PRIMARY KEY  CLUSTERED ([ID])  ON [PRIMARY] " & _
@@ -45,7 +45,7 @@ Module QuanLyGiaThanhCongTrinh
         objDatabase.ExecuteImmediate("CREATE TABLE [GT_VuViec_DinhMuc622] ( " & _
             "[ID] [numeric] (24,0) IDENTITY (1, 1) NOT NULL ," & _
             "[YeuToQuanLyID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NOT NULL ," & _
-            "[PhatSinh] [numeric] NULL ," & _
+            "[PhatSinh] [numeric] (24,8) NULL ," & _
             "[KhoanMucChiPhiID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NULL ," & _
             "[Thang] [int] NOT NULL CONSTRAINT [DF__GT_VuViec__Thang__52CB4272] DEFAULT (0)," & _
             "CONSTRAINT [PK_GT_VuViec_DinhMuc622] PRIMARY KEY  CLUSTERED ([ID])  ON [PRIMARY] " & _
@@ -54,7 +54,7 @@ Module QuanLyGiaThanhCongTrinh
         objDatabase.ExecuteImmediate("CREATE TABLE [GT_VuViec_DinhMuc627] (" & _
         "[ID] [numeric] (24,0) IDENTITY (1, 1) NOT NULL ," & _
         "[YeuToQuanLyID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NOT NULL ," & _
-        "[PhatSinh] [numeric] NULL ," & _
+        "[PhatSinh] [numeric] (24,8) NULL ," & _
         "[KhoanMucChiPhiID] [varchar] (20) COLLATE SQL_Latin1_General_CP1_CI_AS NULL ," & _
         "[Thang] [int] NOT NULL CONSTRAINT [DF__GT_VuViec__Thang__55A7AF1D] DEFAULT (0)," & _
         "CONSTRAINT [PK_GT_VuViec_DinhMuc627] PRIMARY KEY  CLUSTERED ([ID])  ON [PRIMARY] " & _
@@ -74,7 +74,7 @@ Module QuanLyGiaThanhCongTrinh
             objWriter.WriteLine("go")
             objWriter.WriteLine("CREATE PROCEDURE sp_rptGiaThanhVuViecTongHop @DieuKien nvarchar(700),@TuThang int,@DenThang int")
             objWriter.WriteLine("AS ")
-            objWriter.WriteLine("declare @Sql nvarchar(800)")
+            objWriter.WriteLine("declare @Sql nvarchar(4000)")
             objWriter.WriteLine("set @DieuKien=Replace(@DieuKien,'where',' and ')")
             objWriter.WriteLine("set @Sql='Select A.*,B.TenYeuToQuanLy,B.LoaiYeuToQuanLyID,C.GhiChu as TenLoaiYeuToQuanLy from  GT_GiaThanhVuViec A inner join DM_YeuToQuanLy B on A.YeuToQuanLyID=B.ID  inner join DM_LoaiYeuToQuanLy C on B.LoaiYeuToQuanLyID=C.ID where (YeuToQuanLyID is not null) and (Thang between ' + CAST(@TuThang as varchar(2)) + ' and ' +  CAST(@DenThang as varchar(2)) + ') '  + @DieuKien ")
             objWriter.WriteLine("exec(@Sql)")
@@ -99,7 +99,7 @@ Module QuanLyGiaThanhCongTrinh
             objWriter.WriteLine("go")
             objWriter.WriteLine("CREATE PROCEDURE sp_rptGiaThanhVuViecChiTiet @DieuKien nvarchar(700),@TuThang int,@DenThang int")
             objWriter.WriteLine("AS ")
-            objWriter.WriteLine("declare @Sql nvarchar(800)")
+            objWriter.WriteLine("declare @Sql nvarchar(4000)")
             objWriter.WriteLine("set @DieuKien=Replace(@DieuKien,'where',' and ')")
             objWriter.WriteLine("set @Sql='Select Y.*,Z.TenYeuToQuanLy,Z.LoaiYeuToQuanLyID,U.GhiChu as TenLoaiYeuToQuanLy,V.TenVatTu from (select A.*,(Select sum(SoDuDK) from GT_GiaThanhVuViec where Thang=' + CAST(@TuThang as varchar(2)) ")
             objWriter.WriteLine("+ ' and YeuToQuanLyID=A.YeuToQuanLyID) as SoDuDK,")

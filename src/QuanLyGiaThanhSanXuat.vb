@@ -10,8 +10,6 @@ Module QuanLyGiaThanhSanXuat
     End Sub
     Public Sub CauTrucBangGiaThanh(ByVal objDatabase As SQLDMO.Database)
         On Error Resume Next
-        objDatabase.ExecuteImmediate("ALTER TABLE PS_ChiTiet ADD CONSTRAINT FK_PS_ChiTiet_GT_DM_ThanhPham FOREIGN KEY (ThanhPhamID) REFERENCES GT_DM_ThanhPham(ID) ON UPDATE CASCADE")
-        objDatabase.ExecuteImmediate("go")
         objDatabase.ExecuteImmediate(" ALTER TABLE [dbo].[Sys_BaoCao] ADD [BCThanhPham] bit null ")
         objDatabase.ExecuteImmediate("GO")
         objDatabase.ExecuteImmediate("CREATE TABLE [dbo].[GT_DM_ThanhPham] ([ID] varchar(50) NOT NULL CONSTRAINT PK_GT_DM_ThanhPham  PRIMARY KEY ,[TenThanhPham] nvarchar(100) NULL ,[DVT] nvarchar(20) NULL,[GhiChu] nvarchar(200))")
@@ -19,6 +17,8 @@ Module QuanLyGiaThanhSanXuat
         objDatabase.ExecuteImmediate(" ALTER TABLE [dbo].[GT_DM_ThanhPham] ADD CONSTRAINT [FK_GT_DM_ThanhPham_DM_VatTu] FOREIGN KEY ([ID]) REFERENCES [dbo].[DM_VatTu] ([ID]) ON DELETE CASCADE  ON UPDATE CASCADE ")
         objDatabase.ExecuteImmediate("GO")
         objDatabase.ExecuteImmediate("alter table PS_ChiTiet Add ThanhPhamID varchar(50) null")
+        objDatabase.ExecuteImmediate("go")
+        objDatabase.ExecuteImmediate("ALTER TABLE PS_ChiTiet ADD CONSTRAINT FK_PS_ChiTiet_GT_DM_ThanhPham FOREIGN KEY (ThanhPhamID) REFERENCES GT_DM_ThanhPham(ID) ON UPDATE CASCADE")
         objDatabase.ExecuteImmediate("go")
         objDatabase.ExecuteImmediate("alter table Sys_Form Add TheoThanhPham bit null")
         objDatabase.ExecuteImmediate("go")
@@ -141,7 +141,7 @@ Module QuanLyGiaThanhSanXuat
             Mystream.WriteLine("go")
             Mystream.WriteLine("CREATE PROCEDURE sp_rptGiaThanhSanPham @DieuKien nvarchar(500),@TuThang int,@DenThang int")
             Mystream.WriteLine("AS ")
-            Mystream.WriteLine("declare @Sql nvarchar(1200)")
+            Mystream.WriteLine("declare @Sql nvarchar(4000)")
             Mystream.WriteLine("set @DieuKien=Replace(@DieuKien,'where',' and ')")
             Mystream.WriteLine("set @Sql='Select A.*,A.TongGiaThanh/TongSoLuong as GiaThanhSanPham from (Select A.*,B.TenTaiKhoan as TenTaiKhoanChiPhi from (Select Y.*,Z.TenThanhPham,Z.DVT as DVTThanhPham,T.TenCongDoan,U.TenVatTu from (select A.*,(Select sum(SoDuDK) from GT_GiaThanhSanPham  where Thang = ' + CAST(@TuThang as varchar(2))")
             Mystream.WriteLine("+ ' and ThanhPhamID=A.ThanhPhamID) as SoDuDK,")
@@ -218,7 +218,7 @@ Module QuanLyGiaThanhSanXuat
             Mystream.WriteLine("Select D.*,E.SoLuong as SoLuongSanXuat from (Select A.*,B.TenKhoanMucChiPhi,B.TaiKhoanID,C.TenThanhPham,C.SoLuongTinhDinhMuc " & _
                                "" & _
                                " from " & _
-                               "(Select *,621 as LoaiChiPhi from GT_ThanhPham_DinhMuc621 " & _
+                               "(Select ID,ThanhPhamID,VatTuID,TenVatTu,DVT,SoLuong,SoLuongTren1SP,DonGia,PhatSinh,PhatSinhTren1SP,TyLeHaoHut,KhoanMucChiPhiID,Thang,621 as LoaiChiPhi from GT_ThanhPham_DinhMuc621 " & _
                                " union all " & _
                                " Select ID, ThanhPhamID,NULL as VatTuID, NULL as TenVatTu,NULL as DVT,NULL as SoLuong,NULL as SoLuongTren1Sp,NULL as DonGia,PhatSinh,PhatSinhTren1SP,NULL as TyLeHaoHut,KhoanMucChiPhiID,Thang, 622 as LoaiChiPhi from GT_ThanhPham_DinhMuc622 " & _
                                " union all " & _

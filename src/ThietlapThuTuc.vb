@@ -68,7 +68,7 @@ Module ThietlapThuTuc
             objStreamWriter.WriteLine("exec (@Sql)")
             objStreamWriter.WriteLine("set @Sql='Alter TABLE [dbo].[PS_ThanhToanHoaDon_Phaitra] Alter column SoTienTT Numeric(24,' + @ChuyenNguyenTe + ')'")
             objStreamWriter.WriteLine("exec (@Sql)")
-            objStreamWriter.WriteLine("if @DonGia=0")
+            ' Unit prices take the @DonGia scale in every table, the ledger's DonGia first.
             objStreamWriter.WriteLine("set @Sql='Alter TABLE [dbo].[PS_ChiTiet] Alter column DonGia Numeric(24,' + @ChuyenDonGia + ')'")
             objStreamWriter.WriteLine("exec (@Sql)")
             objStreamWriter.WriteLine("set @Sql='Alter TABLE [dbo].[TK_GiaVonTheoKho] Alter column GiaVon Numeric(24,' + @ChuyenDonGia + ')'")
