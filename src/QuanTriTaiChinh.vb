@@ -25,9 +25,9 @@ Module QuanTriTaiChinh
                                         ",DuBao numeric(24,8))", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
 
         'Ke hoach Thu Chi
-        objDatabase.ExecuteImmediate("Create table PS_KeHoachThuChiID numeric(24,0) identity constraint PK_PS_KeHoachThuChi Primary Key" + _
-                                        ",Ngay" + _
-                                        ",NoiDung" + _
+        objDatabase.ExecuteImmediate("Create table PS_KeHoachThuChi(ID numeric(24,0) identity constraint PK_PS_KeHoachThuChi Primary Key" + _
+                                        ",Ngay smalldatetime" + _
+                                        ",NoiDung nvarchar(200)" + _
                                         ",Thu numeric(24,8)" + _
                                         ",Chi numeric(24,8))", SQLDMO.SQLDMO_EXEC_TYPE.SQLDMOExec_ContinueOnError)
 
