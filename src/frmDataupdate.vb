@@ -54,7 +54,8 @@ Public Class frmDataupdate
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
 
         ' Any failing step is skipped and the next one still runs, so one module that fails does
-        ' not stop the others. That includes a missing database name at the Item lookup.
+        ' not stop the others. A name that matches no database stops the update at the Item
+        ' lookup below.
         On Error Resume Next
 
         ' The progress dialog gets its own thread because ShowDialog blocks. Sleep(0) yields so
@@ -71,6 +72,11 @@ Public Class frmDataupdate
 
         Dim objData As Database
         objData = objServer.Databases.Item(cboDatabase.Text)
+        If objData Is Nothing Then
+            myProgress.Close()
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
 
         'Thiết lập các thủ tục của chung của chương trình
         Call QuanLyChung.QuanLyDuLieuChung(objData)
