@@ -22,6 +22,18 @@ Friend Module ChuanBi
         File.WriteAllLines(Path.Combine(Application.StartupPath, "Config.ini"), arrDong)
     End Sub
 
+    ' Runs "Thực hiện" on a new stand-in database and returns the working folder: what the update
+    ' sent is in <folder>/SrvTest/<database>.sql, and the scripts it wrote in <folder>/C:/temp.
+    Friend Function CapNhat(ByVal sDatabase As String) As String
+        Dim sThuMuc As String = TaoThuMucLamViec(sDatabase)
+        GhiConfig("Server=" & sServerThu, "UID=sa", "PWD=", "Database=" & sDatabase)
+        Using frm As New frmDataupdate
+            frm.Show()
+            Assert.Equal({"Hoàn tất!"}, TraLoiThongBao(Sub() frm.btnUpdate.PerformClick()))
+        End Using
+        Return sThuMuc
+    End Function
+
     ' Runs the action, answers each message box that it shows and returns their texts. A run is
     ' over once the progress dialog, which closes on its own thread, is gone too.
     Friend Function TraLoiThongBao(ByVal action As Action) As List(Of String)
