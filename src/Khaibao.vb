@@ -23,25 +23,25 @@ Module Khaibao
     ''' </summary>
     Public Sub GetSystemInfo()
         FileOpen(1, System.Windows.Forms.Application.StartupPath & "\Config.ini", OpenMode.Input)
-        Dim i As Integer
-        Dim s1 As String
-        Dim s2 As String
+        Dim iViTri As Integer
+        Dim sKhoa As String
+        Dim sDong As String
         'System info
         Do While Not EOF(1)
-            s2 = LineInput(1)
-            i = InStr(1, s2, "=")
-            If i > 0 Then
-                s1 = s2.Substring(0, i - 1)
-                s2 = s2.Substring(i)
-                Select Case UCase(s1)
+            sDong = LineInput(1)
+            iViTri = InStr(1, sDong, "=")
+            If iViTri > 0 Then
+                sKhoa = sDong.Substring(0, iViTri - 1)
+                sDong = sDong.Substring(iViTri)
+                Select Case UCase(sKhoa)
                     Case "SERVER"
-                        sServer = s2
+                        sServer = sDong
                     Case "UID"
-                        sUID = s2
+                        sUID = sDong
                     Case "PWD"
-                        sPwd = s2
+                        sPwd = sDong
                     Case "DATABASE"
-                        sDatabase = s2
+                        sDatabase = sDong
                 End Select
             End If
         Loop
