@@ -19,7 +19,6 @@ Public Class frmDataupdate
 #End Region
 
 #Region "Khai bao"
-    Dim myThreadStart As System.Threading.ThreadStart
     Dim myThread As System.Threading.Thread
     ' -------------------------------------------------------------
 #End Region
@@ -43,7 +42,7 @@ Public Class frmDataupdate
         End
     End Sub
 
-    Private Sub GetStart()
+    Private Sub ShowProgress()
         myProgress.ShowDialog()
     End Sub
 
@@ -60,8 +59,7 @@ Public Class frmDataupdate
 
         ' The progress dialog gets its own thread because ShowDialog blocks. Sleep(0) yields so
         ' that thread can start before the update work begins on this one.
-        myThreadStart = New System.Threading.ThreadStart(AddressOf GetStart)
-        myThread = New System.Threading.Thread(myThreadStart)
+        myThread = New System.Threading.Thread(AddressOf ShowProgress)
         myThread.Start()
         System.Threading.Thread.Sleep(0)
         If Not System.IO.Directory.Exists("C:\temp") Then System.IO.Directory.CreateDirectory("C:\temp")
@@ -184,26 +182,26 @@ Public Class frmDataupdate
             Dim objServer As SQLDMO.SQLServer
             objServer = New SQLDMO.SQLServerClass
             objServer.Connect(sServer, sUID, sPwd)
-            Dim obj As SQLDMO.BackupDevice
-            For Each obj In objServer.BackupDevices
+            Dim objDevice As SQLDMO.BackupDevice
+            For Each objDevice In objServer.BackupDevices
                 ' The device name is fixed, so any old device with that name is removed first. It
                 ' is then added again pointing at this run's file.
-                If obj.Name = "KeToanDevice" Then
-                    obj.Remove()
+                If objDevice.Name = "KeToanDevice" Then
+                    objDevice.Remove()
                     Exit For
                 End If
             Next
-            obj = New BackupDevice
-            With obj
+            objDevice = New BackupDevice
+            With objDevice
                 .Name = "KeToanDevice"
                 .PhysicalLocation = strFileBackup
                 .Type = SQLDMO_DEVICE_TYPE.SQLDMODevice_DiskDump
             End With
-            objServer.BackupDevices.Add(obj)
+            objServer.BackupDevices.Add(objDevice)
             objBackup = New SQLDMO.Backup
             With objBackup
                 .Database = cboDatabase.Text
-                .Devices = obj.Name
+                .Devices = objDevice.Name
                 .Action = SQLDMO_BACKUP_TYPE.SQLDMOBackup_Database
                 .SQLBackup(objServer)
             End With
