@@ -44,23 +44,23 @@ Module QuanLyQuy
             sTempFile = sTempPath & "sp_rptKheUocChoVay.sql"
             sOutPutFile = sTempPath & "sp_rptKheUocChoVay_report.txt"
             If System.IO.File.Exists(sTempFile) Then System.IO.File.Delete(sTempFile)
-            Dim sr As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
+            Dim sw As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
             ' Any ] in the database name is doubled so the bracketed name stays valid.
-            sr.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
+            sw.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
             ' The procedure is dropped first so a rerun replaces its body.
-            sr.WriteLine("if exists(select * from sysobjects where name='sp_rptKheUocChoVay')")
-            sr.WriteLine("drop proc sp_rptKheUocChoVay")
-            sr.WriteLine("go")
-            sr.WriteLine("CREATE PROCEDURE sp_rptKheUocChoVay")
-            sr.WriteLine("AS ")
+            sw.WriteLine("if exists(select * from sysobjects where name='sp_rptKheUocChoVay')")
+            sw.WriteLine("drop proc sp_rptKheUocChoVay")
+            sw.WriteLine("go")
+            sw.WriteLine("CREATE PROCEDURE sp_rptKheUocChoVay")
+            sw.WriteLine("AS ")
             ' Credits to the loan account count as borrowed and debits as repaid. A contract with
             ' no matching rows gets NULL, not 0.
-            sr.WriteLine("Select A.*,(Select sum(PhatSinh) from PS_ChiTiet where KheUocID=A.ID and TKCoID=A.TaiKhoanVay) as VayPhatSinh,(Select sum(PhatSinhNT) from PS_ChiTiet where  KheUocID=A.ID and TKCoID=A.TaiKhoanVay) as VayPhatSinhNT,(Select sum(PhatSinh) from PS_ChiTiet where KheUocID=A.ID and TKNoID=A.TaiKhoanVay) as ThanhToanPhatSinh,(Select sum(PhatSinhNT) from PS_ChiTiet where KheUocID=A.ID and TKNoID=A.TaiKhoanVay) as ThanhToanPhatSinhNT from DM_KheUocChovay A ")
-            sr.WriteLine("GO")
-            sr.Flush()
+            sw.WriteLine("Select A.*,(Select sum(PhatSinh) from PS_ChiTiet where KheUocID=A.ID and TKCoID=A.TaiKhoanVay) as VayPhatSinh,(Select sum(PhatSinhNT) from PS_ChiTiet where  KheUocID=A.ID and TKCoID=A.TaiKhoanVay) as VayPhatSinhNT,(Select sum(PhatSinh) from PS_ChiTiet where KheUocID=A.ID and TKNoID=A.TaiKhoanVay) as ThanhToanPhatSinh,(Select sum(PhatSinhNT) from PS_ChiTiet where KheUocID=A.ID and TKNoID=A.TaiKhoanVay) as ThanhToanPhatSinhNT from DM_KheUocChovay A ")
+            sw.WriteLine("GO")
+            sw.Flush()
             ' The file is closed before it runs so all lines are written and the file is not
             ' locked.
-            sr.Close()
+            sw.Close()
             Call ThucthiSQLFile(sTempFile, objDatabase.Name)
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -71,21 +71,21 @@ Module QuanLyQuy
             sTempFile = sTempPath & "sp_rptKheUocChoVayChiTiet.sql"
             sOutPutFile = sTempPath & "sp_rptKheUocChoVayChiTiet_report.txt"
             If System.IO.File.Exists(sTempFile) Then System.IO.File.Delete(sTempFile)
-            Dim sr As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
-            sr.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
+            Dim sw As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
+            sw.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
             ' This procedure name has no underscore before ChiTiet, unlike the sub.
-            sr.WriteLine("if exists(select * from sysobjects where name='sp_rptKheUocChoVayChiTiet')")
-            sr.WriteLine("drop proc sp_rptKheUocChoVayChiTiet")
-            sr.WriteLine("go")
-            sr.WriteLine("CREATE PROCEDURE sp_rptKheUocChoVayChiTiet")
-            sr.WriteLine("AS ")
+            sw.WriteLine("if exists(select * from sysobjects where name='sp_rptKheUocChoVayChiTiet')")
+            sw.WriteLine("drop proc sp_rptKheUocChoVayChiTiet")
+            sw.WriteLine("go")
+            sw.WriteLine("CREATE PROCEDURE sp_rptKheUocChoVayChiTiet")
+            sw.WriteLine("AS ")
             ' All three branches list every DM_KheUocChoVay column followed by the same six
             ' columns in the same order, which the union all needs. Each contract also adds two
             ' rows built from DaVay and DaThanhToan, using account '111'.
-            sr.WriteLine("Select A.*,B.NgayNhap,B.SoCT,B.PhatSinhNT,B.PhatSinh,B.TKNoID,B.TKCoID  from (Select X.*,Y.NgayNhap,Y.SoCT from PS_ChiTiet X inner join PS_ChungTu Y  on X.SoPhieu=Y.SoPhieu and X.Thang=Y.Thang) B inner join DM_KheUocChoVay A  on KheUocID=A.ID union all  Select *,NgayVay as NgayNhap,SoKheUoc as SoCT,DaVayNT as PhatSinhNT, DaVay as PhatSinh,'111' as TKNoID,TaiKhoanVay as TkCoID from DM_KheUocChovay  union all  Select *,NgayVay as NgayNhap,SoKheUoc as SoCT,DaThanhToanNT as PhatSinhNT, DaThanhToan as PhatSinh,TaiKhoanVay as TKNoID,'111' as TkCoID from DM_KheUocChovay")
-            sr.WriteLine("GO")
-            sr.Flush()
-            sr.Close()
+            sw.WriteLine("Select A.*,B.NgayNhap,B.SoCT,B.PhatSinhNT,B.PhatSinh,B.TKNoID,B.TKCoID  from (Select X.*,Y.NgayNhap,Y.SoCT from PS_ChiTiet X inner join PS_ChungTu Y  on X.SoPhieu=Y.SoPhieu and X.Thang=Y.Thang) B inner join DM_KheUocChoVay A  on KheUocID=A.ID union all  Select *,NgayVay as NgayNhap,SoKheUoc as SoCT,DaVayNT as PhatSinhNT, DaVay as PhatSinh,'111' as TKNoID,TaiKhoanVay as TkCoID from DM_KheUocChovay  union all  Select *,NgayVay as NgayNhap,SoKheUoc as SoCT,DaThanhToanNT as PhatSinhNT, DaThanhToan as PhatSinh,TaiKhoanVay as TKNoID,'111' as TkCoID from DM_KheUocChovay")
+            sw.WriteLine("GO")
+            sw.Flush()
+            sw.Close()
             Call ThucthiSQLFile(sTempFile, objDatabase.Name)
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -96,18 +96,18 @@ Module QuanLyQuy
             sTempFile = sTempPath & "sp_rptKheUocChoVay_LaiSuat.sql"
             sOutPutFile = sTempPath & "sp_rptKheUocChoVay_LaiSuat_report.txt"
             If System.IO.File.Exists(sTempFile) Then System.IO.File.Delete(sTempFile)
-            Dim sr As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
-            sr.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
-            sr.WriteLine("if exists(select * from sysobjects where name='sp_rptKheUocChoVay_LaiSuat')")
-            sr.WriteLine("drop proc sp_rptKheUocChoVay_LaiSuat")
-            sr.WriteLine("go")
-            sr.WriteLine("CREATE PROCEDURE sp_rptKheUocChoVay_LaiSuat")
-            sr.WriteLine("AS ")
+            Dim sw As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
+            sw.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
+            sw.WriteLine("if exists(select * from sysobjects where name='sp_rptKheUocChoVay_LaiSuat')")
+            sw.WriteLine("drop proc sp_rptKheUocChoVay_LaiSuat")
+            sw.WriteLine("go")
+            sw.WriteLine("CREATE PROCEDURE sp_rptKheUocChoVay_LaiSuat")
+            sw.WriteLine("AS ")
             ' The inner join leaves out contracts with no DM_LaiSuatThang rows.
-            sr.WriteLine("Select A.*,B.DauThang,B.DauThangNT,B.SoTienTra,B.SotienTraNT,B.DuNo,B.DuNoNT, B.TuNgay,B.DenNgay,B.SoNgay,B.LaiSuatNgay,B.SotienLai,B.SotienLaiNT  from DM_KheUocChovay A inner join DM_LaiSuatThang B on A.ID=B.KheUocID")
-            sr.WriteLine("GO")
-            sr.Flush()
-            sr.Close()
+            sw.WriteLine("Select A.*,B.DauThang,B.DauThangNT,B.SoTienTra,B.SotienTraNT,B.DuNo,B.DuNoNT, B.TuNgay,B.DenNgay,B.SoNgay,B.LaiSuatNgay,B.SotienLai,B.SotienLaiNT  from DM_KheUocChovay A inner join DM_LaiSuatThang B on A.ID=B.KheUocID")
+            sw.WriteLine("GO")
+            sw.Flush()
+            sw.Close()
             Call ThucthiSQLFile(sTempFile, objDatabase.Name)
         Catch ex As Exception
             MsgBox(ex.Message)

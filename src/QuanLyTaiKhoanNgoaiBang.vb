@@ -31,25 +31,25 @@ Module QuanLyTaiKhoanNgoaiBang
             sTempFile = sTempPath & "sp_rptBaoCaoTaiKhoanNgoaiBang.sql"
             sOutPutFile = sTempPath & "sp_rptBaoCaoTaiKhoanNgoaiBang_report.txt"
             If System.IO.File.Exists(sTempFile) Then System.IO.File.Delete(sTempFile)
-            Dim sr As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
-            sr.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
-            sr.WriteLine("IF EXISTS (SELECT name FROM sysobjects WHERE name = N'sp_rptBaoCaoTaiKhoanNgoaiBang'  AND type = 'P')")
-            sr.WriteLine("DROP PROCEDURE sp_rptBaoCaoTaiKhoanNgoaiBang")
-            sr.WriteLine("GO")
-            sr.WriteLine("CREATE PROCEDURE sp_rptBaoCaoTaiKhoanNgoaiBang")
+            Dim sw As System.IO.StreamWriter = System.IO.File.CreateText(sTempFile)
+            sw.WriteLine("use [" & Replace(objDatabase.Name, "]", "]]") & "]")
+            sw.WriteLine("IF EXISTS (SELECT name FROM sysobjects WHERE name = N'sp_rptBaoCaoTaiKhoanNgoaiBang'  AND type = 'P')")
+            sw.WriteLine("DROP PROCEDURE sp_rptBaoCaoTaiKhoanNgoaiBang")
+            sw.WriteLine("GO")
+            sw.WriteLine("CREATE PROCEDURE sp_rptBaoCaoTaiKhoanNgoaiBang")
             ' With encryption, the stored text of the procedure can't be read back, so this script
             ' is where it gets changed.
-            sr.WriteLine("With encryption")
-            sr.WriteLine("AS")
-            sr.WriteLine("declare @Sql nvarchar(800)")
+            sw.WriteLine("With encryption")
+            sw.WriteLine("AS")
+            sw.WriteLine("declare @Sql nvarchar(800)")
             ' The query must fit in @Sql's 800 characters, since longer text is cut off without
             ' error. Only vouchers with NgayNhap set are listed, and the left joins keep rows with
             ' no match in DM_LoaiTien or DM_TaiKhoan.
-            sr.WriteLine("Set @Sql='Select A.*,B.TenLoaiTien,C.TenEng as TenTKEng from (SELECT A.*,B.TKID,B.TenTaiKhoan,B.GhiGiam,B.LoaiTien,B.TyGia,B.PhatSinhNT,B.PhatSinh from PS_TaiKhoanNgoaiBang A inner join PS_TaiKhoanNgoaiBangchiTiet B on A.SoPhieu=B.SoPhieu  and A.Thang=B.Thang  where NgayNhap is not null ) A left join DM_LoaiTien B on A.LoaiTien=B.ID  left join DM_TaiKhoan C on A.TKID=C.SoHieu'")
-            sr.WriteLine("exec(@Sql)")
-            sr.WriteLine("GO")
-            sr.Flush()
-            sr.Close()
+            sw.WriteLine("Set @Sql='Select A.*,B.TenLoaiTien,C.TenEng as TenTKEng from (SELECT A.*,B.TKID,B.TenTaiKhoan,B.GhiGiam,B.LoaiTien,B.TyGia,B.PhatSinhNT,B.PhatSinh from PS_TaiKhoanNgoaiBang A inner join PS_TaiKhoanNgoaiBangchiTiet B on A.SoPhieu=B.SoPhieu  and A.Thang=B.Thang  where NgayNhap is not null ) A left join DM_LoaiTien B on A.LoaiTien=B.ID  left join DM_TaiKhoan C on A.TKID=C.SoHieu'")
+            sw.WriteLine("exec(@Sql)")
+            sw.WriteLine("GO")
+            sw.Flush()
+            sw.Close()
             Call ThucthiSQLFile(sTempFile, objDatabase.Name)
         Catch ex As Exception
             MsgBox(ex.Message)
